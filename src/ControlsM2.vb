@@ -115,7 +115,7 @@ Public Class xmlelement2
         _linePosition = x
     End Sub
     'IXmlLineInfo Interface
-    Public Sub SetLineInfo(ByVal linenum As Integer, ByVal linepos As Integer) Implements IXmlLineInfo.SetLineInfo
+    Public Sub SetLineInfo(ByVal linenum As Integer, ByVal linepos As Integer)
         _lineNumber = linenum
         _linePosition = linepos
     End Sub

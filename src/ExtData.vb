@@ -35,7 +35,7 @@ Public MustInherit Class ExtData
     Public mode2 As Integer
     Public libdir As String
     Public portlist As portlC
-    Public picCache As Dictionary(Of String, Image)
+    Public picCache As New Dictionary(Of String, Image)
     ''' <summary>
     ''' Time-per-division steps in a 1-2-5 sequence, from 50 ns to 5 s.
     ''' </summary>
@@ -111,7 +111,7 @@ Public MustInherit Class ExtData
     Public startview As Integer
     Public stmsg As String
     Public scrr As Rectangle
-    Public act As List(Of var2action)
+    Public act As New List(Of var2action)
     Public savegraph As graphV
     Public allgraphs As New List(Of graphV)
     Public undoX As xmldocument2
@@ -971,5 +971,12 @@ Public MustInherit Class ExtData
         waiting
         current
         ignored
+    End Enum
+
+    ''' <summary>
+    ''' Values of mode. In dso mode the trigger carries its horizontal position.
+    ''' </summary>
+    Public Enum modeE
+        dso = 1
     End Enum
 End Class

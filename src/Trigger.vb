@@ -312,8 +312,8 @@ Public Class Trigger
             Case opModeE.value
             Case opModeE.rs232
         End Select
-        If gc.type = extch.typeE.deco Then
-            extd.frametriggered = gc.decCh.type = decChan.typeE.frame
+        If gc.type = extch.typeE.decode Then
+            extd.frametriggered = gc.decCh.type = extch.typeE.frame
         Else
             extd.frametriggered = (gc.type = extch.typeE.frame)
         End If

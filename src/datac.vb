@@ -150,7 +150,7 @@ Public Class datac
 
                     ach.setScale()
 
-                    If .acdcMode = extch.acdcmodeE.ac Then
+                    If .acdcMode = extch.couplinge.ac Then
                         Dim ci = nowintidx + ach.boffset
                         Dim sm As Integer = myd.cfg.wirePacketLen
                         ' E.g. qslen 4000 gives a step of 10.

@@ -18,6 +18,16 @@ Public Class extch
         frame
         decode
     End Enum
+    ''' <summary>
+    ''' How doAC reads a channel of each typeE: int averages raw data, float takes the edit value,
+    ''' nonnum is quick-sample frame data and scaledint decodes bits.
+    ''' </summary>
+    Enum dtypeC
+        int = typeE.data
+        float = typeE.control
+        nonnum = typeE.frame
+        scaledint = typeE.decode
+    End Enum
     Private vals As String
     Public name As String
     Public addr As Integer

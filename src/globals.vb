@@ -8,12 +8,23 @@ Public Module globals
     Public extd As ExtData
     Public d As compilerC
     Public mapthread As System.Threading.Thread
-    Public clicksz As System.Drawing.Size
-    Public emptystringarray() As String
-    Public mcolors As Color()
-    Public mbrush As Brush()
+    Public clicksz As System.Drawing.Size = New Size(8, 8)
+    Public emptystringarray() As String = New String() {}
+    Public mcolors As Color() = New Color() {Color.Red, Color.Blue, Color.Green, Color.DarkOrange, Color.Purple,
+        Color.Teal, Color.Brown, Color.Magenta, Color.Olive, Color.Navy, Color.Maroon, Color.DarkCyan, Color.Crimson,
+        Color.DarkGreen, Color.SteelBlue, Color.Chocolate, Color.Indigo, Color.SeaGreen, Color.DarkGoldenrod,
+        Color.SlateGray, Color.Black}
+    Public mbrush As Brush() = Array.ConvertAll(Of Color, Brush)(mcolors, Function(c) New SolidBrush(c))
     Public dosync As Boolean
-    Public widgetl As Dictionary(Of String, Type)
+    Public widgetl As New Dictionary(Of String, Type) From {{"graphV", GetType(graphV)}}
+
+    ''' <summary>
+    ''' Values of extd.mode beside the 0, 1 and 2 the graphs use. In eeprom mode the first
+    ''' configuration line is eeprom data.
+    ''' </summary>
+    Enum Lmodes
+        eeprom = 3
+    End Enum
 
     Class conv
         Enum colore
@@ -94,7 +105,7 @@ Public Module globals
     End Class
     Public traceit As Integer
     Public tlevel As Integer
-    Public traceStr() As String
+    Public traceStr() As String = New String(99) {}
     Public traceIdx As Integer
     Public traceWrap As Boolean
 
