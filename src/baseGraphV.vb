@@ -38,7 +38,7 @@ Public Class baseGraphV
         ' "1".
         If logx Then c("logx") = "true"
         If realtime Then c("realtime") = "true"
-        If bgndfn <> "white" Then c("bgnd") = bgndfn
+        If bgndfn > "" And bgndfn <> "white" Then c("bgnd") = bgndfn
         Return "logx=bool,realtime=bool,bgnd=color,font=font,timescale"
     End Function
     Overrides Sub _frcfg(ByVal s As System.Collections.Generic.Dictionary(Of String, String))
