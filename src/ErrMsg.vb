@@ -11,13 +11,14 @@ Public Class ErrMsg
             Dim dont As New WebClient
             dont.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             Dim v As String = title.Text
+            comment = commentT.Text
             Dim s2 As String = "env_report=REMOTE_ADDR&recipient=" & "bugreports" & "@" & "widgetteam.example"
             ' Each value is URL-encoded so that any & or = in the error text cannot split or add
             ' form fields.
             data = System.Text.ASCIIEncoding.ASCII.GetBytes(s2 & "&bug=" & UrlEncode(v) & "&trace=" & UrlEncode(other) & "&comment=" & UrlEncode(comment))
             ' The post blocks until the server answers. If it throws, the form is not closed and
             ' hclose is not raised.
-            Dim bytes As Byte() = dont.UploadData("http://formmail.dreamhost.com/cgi-bin/formmail.cgi", "POST", data)
+            Dim bytes As Byte() = dont.UploadData(reporturl, "POST", data)
         End If
 
         MyBase.Close()
@@ -25,6 +26,10 @@ Public Class ErrMsg
         RaiseEvent hclose()
     End Sub
     Public Event hclose() Implements hform.hclose
+    ''' <summary>
+    ''' Where a sent report is posted.
+    ''' </summary>
+    Public Shared reporturl As String = "http://formmail.dreamhost.com/cgi-bin/formmail.cgi"
     Public other As String
     Public comment As String
     Public Sub load() Implements hform.load
