@@ -75,6 +75,30 @@ Public Class ConfigTests
     End Sub
 
     <Fact>
+    Public Sub DataLooksUpSendsAndRemovesDC()
+        Dim dv = init("var:a(acdc=ac),b,c")
+        Dim link As New linkT(dv, 0)
+        dv.cfg.wirePacketLen = dv.dat.intspacket
+        For p As Integer = 0 To 199
+            dv.dat.vals(p * dv.dat.intspacket) = &H1A
+        Next
+        dv.dat.nowintidx = 199 * dv.dat.intspacket
+        dv.dat.doAC()
+        Assert.Equal(-26.0, dv.dat.ch(0).offset)
+        Assert.Equal(0.0, dv.dat.ch(0).div(dv.dat.ch(0).getdbl))
+        Assert.Equal(0.0, dv.dat.ch(1).offset)
+        Assert.Equal(2, dv.dat.lookupInt("c"))
+        Assert.Null(dv.dat.lookup("zz", False))
+        Assert.Throws(Of Exception)(Function() dv.dat.lookup("zz"))
+        dv.dat.send("c", 9)
+        dv.dat.send("zz", 9)
+        Assert.Equal(1, link.sent.Count)
+        Assert.Equal({8, 9}, link.sent(0))
+        dv.dat.nowcidx = 5000
+        Assert.Equal(3, dv.dat.numSamples)
+    End Sub
+
+    <Fact>
     Public Sub InbaseWritesEachBase()
         Dim dv = init("var:a,h(base=16),b(base=2),s(string=8)")
         Dim ch = dv.dat.ch

@@ -106,6 +106,27 @@ Public Class GraphTests
     End Sub
 
     <Fact>
+    Public Sub TimestampedDataIsPlacedByTime()
+        init()
+        extd.ts = True
+        d.cfg.process(d, {"var:sq", "dso:view=sq,timescale=10ms"})
+        Assert.Equal(2, d.dat.intspacket)
+        For p As Integer = 0 To 999
+            d.dat.vals(p * 2) = If((p \ 50) Mod 2 = 0, 0, 100)
+            d.dat.vals(p * 2 + 1) = p
+        Next
+        d.dat.nowintidx = 2000
+        extd.endms = 1000
+        Dim g = load(layout)
+        g.layoutwithcfg()
+        g._ToScreen(New Rectangle(0, 0, 640, 400), True)
+        paint(g, 2)
+        Assert.Equal(g.plots(0).grid.Width - 1, g.rightx)
+        Assert.Equal(0.0, g.ch(0).forx(g.rightx \ 4))
+        Assert.Equal(100.0, g.ch(0).forx(3 * g.rightx \ 4))
+    End Sub
+
+    <Fact>
     Public Sub CursorsAndZoomFollowTheMouse()
         Dim g = scope()
         paint(g, 2)
