@@ -94,7 +94,7 @@ Public Class mainForm
     Public Sub settitle(ByVal t As String) Implements mform.settitle
         Text = t
     End Sub
-    Public Sub showdialog2(ByVal cc As hform) Implements mform.showdialog2
+    Public Overridable Sub showdialog2(ByVal cc As hform) Implements mform.showdialog2
         DirectCast(cc, Form).ShowDialog()
     End Sub
 End Class

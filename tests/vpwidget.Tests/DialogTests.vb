@@ -2,14 +2,13 @@ Imports System.Net
 Imports vpwidget.globals
 
 ''' <summary>
-''' The program's main form for dialogs: shows each one modally and, once shown, clicks the
-''' controls the test names.
+''' The example's main form, clicking the controls the test names once a dialog is shown.
 ''' </summary>
 Public Class formT
-    Implements mform
+    Inherits mainForm
     Public press As New List(Of String)
     Public result As DialogResult
-    Public Sub showdialog2(ByVal cc As hform) Implements mform.showdialog2
+    Public Overrides Sub showdialog2(ByVal cc As hform)
         Dim f = DirectCast(cc, Form)
         AddHandler f.Shown, Sub()
                                 For Each n In press
@@ -28,19 +27,6 @@ Public Class formT
         Else
             DirectCast(c, Button).PerformClick()
         End If
-    End Sub
-    Public Sub poke(ByVal item As String, ByVal valu As String) Implements mform.poke
-    End Sub
-    Public Function setv(ByVal varp As Integer, ByVal v As Double) As Boolean Implements mform.setv
-        Return True
-    End Function
-    Public Function request(ByVal item As String) As String Implements mform.request
-        Return ""
-    End Function
-    Public Function dothis(ByVal x As Integer) As Integer Implements mform.dothis
-        Return 0
-    End Function
-    Public Sub settitle(ByVal t As String) Implements mform.settitle
     End Sub
 End Class
 
