@@ -109,7 +109,10 @@ Public Class LinkTests
 
         Dim th As New Threading.Thread(AddressOf compilerC.mapc.domaps)
         th.Start()
-        Threading.Thread.Sleep(500)
+        Dim until = Date.Now.AddSeconds(5)
+        While dr.n < 2 AndAlso Date.Now < until
+            Threading.Thread.Sleep(20)
+        End While
         extd.running = False
         th.Join()
         Assert.Equal(1, link.sent.Count)
