@@ -11,10 +11,7 @@ Public Class linuxport
 
     Public Overrides Sub OpenStream(ByVal _dodata As iod, ByVal _doerr As iod, ByVal baud As Integer, ByVal _b() As Byte)
         StopStream()
-        dodata = _dodata
-        doerror = _doerr
-        b = _b
-        sp.BaudRate = baud
+        keep(_dodata, _doerr, baud, _b)
         streaming = True
         th = New Thread(AddressOf readloop)
         th.IsBackground = True

@@ -12,16 +12,22 @@ Public Class winport
         Return sp.IsOpen
     End Function
     Public Overrides Sub OpenStream(ByVal _dodata As iod, ByVal _doerr As iod, ByVal baud As Integer, ByVal _b() As Byte)
-        dodata = _dodata
-        doerror = _doerr
-        b = _b
-        sp.BaudRate = baud
+        keep(_dodata, _doerr, baud, _b)
         AddHandler sp.DataReceived, AddressOf received
         AddHandler sp.ErrorReceived, AddressOf ioerror
     End Sub
     Public Overrides Sub StopStream()
         RemoveHandler sp.DataReceived, AddressOf received
         RemoveHandler sp.ErrorReceived, AddressOf ioerror
+    End Sub
+    ''' <summary>
+    ''' Keeps the handlers and the buffer of a stream and sets its rate.
+    ''' </summary>
+    Protected Sub keep(ByVal _dodata As iod, ByVal _doerr As iod, ByVal baud As Integer, ByVal _b() As Byte)
+        dodata = _dodata
+        doerror = _doerr
+        b = _b
+        sp.BaudRate = baud
     End Sub
     Private Sub received(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs)
         deliver()
