@@ -194,13 +194,6 @@ Public Class datac
 
 
                     End If
-
-                    If Not .replScale Is Nothing Then
-                        .scal = .replScale.div(.replScale.getdbl)
-                    End If
-                    If Not .replOffset Is Nothing Then
-                        .offset = .replOffset.div(.replOffset.getdbl)
-                    End If
                 End With
             Next
         Catch ex As Exception

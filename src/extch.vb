@@ -416,7 +416,7 @@ Public Class extch
             ' or -1/v.
             m = Regex.Match(value, "(-?)x\/" & str)
             If m.Success Then
-                replScale = d.dat.lookup(m.Groups(2).Value, True)
+                replScale = myd.dat.lookup(m.Groups(2).Value, True)
                 replscmode = 2
                 value = value.Replace(m.Captures(0).Value, "x")
                 If m.Groups(1).Value = "-" Then
@@ -440,15 +440,15 @@ Public Class extch
             End If
             m = Regex.Match(value, "(-?)" & str & "\*x")
             If m.Success Then
-                replScale = d.dat.lookup(m.Groups(2).Value, True)
+                replScale = myd.dat.lookup(m.Groups(2).Value, True)
                 value = value.Replace(m.Captures(0).Value, "x")
                 If m.Groups(1).Value = "-" Then
                     replscmode = 1
                 End If
             End If
-            m = Regex.Match(value, "x(-?)" & str)
+            m = Regex.Match(value, "x([+-]?)" & str)
             If m.Success Then
-                replOffset = d.dat.lookup(m.Groups(2).Value, True)
+                replOffset = myd.dat.lookup(m.Groups(2).Value, True)
                 value = value.Replace(m.Captures(0).Value, "x")
                 If m.Groups(1).Value = "-" Then
                     replofmode = 1
@@ -586,7 +586,7 @@ Public Class extch
             Dim m As Match = Regex.Match(value, "(.+)\[(\d+)..(\d+)\]")
 
             If Not m.Success Then Throw New Exception("Invalid syntax")
-            decCh = d.dat.lookup(m.Groups(1).Value, True)
+            decCh = myd.dat.lookup(m.Groups(1).Value, True)
 
             If decCh.isframe = True Then isframe = True
             decMode = 1

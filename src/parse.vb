@@ -108,6 +108,7 @@ Public Class vpcfgC
                         c.boffset = i
                         c.addr = c.maddr
                         c.type = 0
+                        If c.base = 0 Then c.base = 10
                         .ch.Add(c)
                     Next
                     If extd.ts Then
@@ -185,7 +186,7 @@ Public Class vpcfgC
                             c.type = 0
                             ' set beginning of array to base 16 (for IO)
                             ' if io hasn't been defined.
-                            If (.array(i).type = 2) Then
+                            If (.array(c.arrayC).type = 2) Then
                                 c.base = 16
                                 c.type = 2
                                 c.isframe = True
@@ -411,7 +412,7 @@ Public Class vpcfgC
         For Each key In cfg.Keys
             ' Keys whose joined value is empty are not written. fmt receives the key, the value
             ' and a line break.
-            If d.cfg.cfgstring(key) > "" Then sb.AppendFormat(fmt, key, d.cfg.cfgstring(key), vbCrLf)
+            If cfgstring(key) > "" Then sb.AppendFormat(fmt, key, cfgstring(key), vbCrLf)
         Next
     End Sub
 

@@ -265,7 +265,7 @@ Public Class portlC
 			Dim s As String = ""
 			' Every entry is followed by "|.|", so two ports give "a|.|b|.|". Entries whose text
 			' throws are traced and left out.
-			For Each kvp As KeyValuePair(Of String, portd) In globals.extd.portlist.d
+			For Each kvp As KeyValuePair(Of String, portd) In Me.d
 				Try
 					s = s & kvp.Value.text & "|.|"
 				Catch ex As Exception

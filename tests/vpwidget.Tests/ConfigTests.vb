@@ -33,6 +33,20 @@ Public Class ConfigTests
         Assert.Equal("demo", again.cfg.title)
         Assert.Equal("main", again.cfg.cfgstring("start"))
         Assert.Equal("view=[sq,ramp],timescale=10ms", again.cfg.cfgstring("dso"))
+
+        Dim dv2 = init("var:pwm(addr=64,sz=2),duty(addr=68,f=x/2,unit=%)")
+        Assert.Equal("5", dv2.dat.ch(0).inbase(5, False))
+        text = dv2.cfg.getcfgtext(dv2, "main", Nothing, "{0}:{1}{2}")
+        again = init(vpwidget.globals.split(text, vpwidget.globals.vbCrLF))
+        Assert.Equal(dv2.cfg(dv2), again.cfg(again))
+
+        ' a second device's channels and keys are its own, not the current device's
+        init("var:a")
+        Dim b As New hostDevice
+        b.cfg.process(b, {"start:main", "var:heading,motor(f=2*x+{heading}),flags,nib(decode=flags[4..7])"})
+        Assert.Same(b.dat.ch(0), b.dat.ch(1).replOffset)
+        Assert.Same(b.dat.ch(2), b.dat.ch(3).decCh)
+        Assert.Contains("var:heading,motor(f=2*x+{heading})", b.cfg.getcfgtext(b, "main", Nothing, "{0}:{1}{2}"))
     End Sub
 
     <Fact>
@@ -45,6 +59,17 @@ Public Class ConfigTests
         Assert.Equal(2, dv.dat.ch(0).boffset)
         Assert.Equal(400, dv.dat.ch(0).addr)
         Assert.Equal(3, dv.dat.intspacket)
+
+        dv = init()
+        dv.dat.array(0).init(&H300, 4, 7, bo)
+        dv.dat.array(1).init(&H200, 3, 1, bo)
+        dv.dat.array(2).init(&H400, 366, 2, bo)
+        dv.cfg.process(dv, {"var:buf,pins,t1,t2,t3"})
+        With dv.dat.ch(1)
+            Assert.Equal(2, .arrayC)
+            Assert.Equal({16, 2}, {.base, .type})
+            Assert.True(.isframe)
+        End With
     End Sub
 
     <Theory>
@@ -72,6 +97,11 @@ Public Class ConfigTests
         Assert.Equal("10/x+1", dv.dat.ch(1).fstr)
         Assert.Equal("u", dv.dat.ch(2).fstr)
         Assert.Equal("-0.25*x", dv.dat.ch(3).fstr)
+
+        dv = init("var:volts,gain(f=3*x+{volts}),loss(f=3*x-{volts})")
+        Assert.Equal({0, 1}, {dv.dat.ch(1).replofmode, dv.dat.ch(2).replofmode})
+        Assert.Equal("3*x+{volts}", dv.dat.ch(1).fstr)
+        Assert.Equal("3*x-{volts}", dv.dat.ch(2).fstr)
     End Sub
 
     <Fact>
@@ -96,6 +126,13 @@ Public Class ConfigTests
         Assert.Equal({8, 9}, link.sent(0))
         dv.dat.nowcidx = 5000
         Assert.Equal(3, dv.dat.numSamples)
+
+        ' channel scales and offsets stay as setScale computes them
+        dv = init("var:k,z,sc(f={k}*x-{z}),dv(f=x/{k}),ndv(f=-x/{k})")
+        dv.dat.vals(dv.dat.nowintidx) = 3
+        dv.dat.vals(dv.dat.nowintidx + 1) = 7
+        dv.dat.doAC()
+        Assert.Equal({23.0, 3.0, -3.0}, {dv.dat.ch(2).div(10), dv.dat.ch(3).div(9), dv.dat.ch(4).div(9)})
     End Sub
 
     <Fact>

@@ -138,6 +138,8 @@ Public Class LinkTests
             extd.portlist = New portlC(text)
             Assert.Equal(text, extd.portlist.text)
             Assert.Equal("0,1", extd.portlist.d("COM4").bluetooth)
+            Dim other As New portlC("n=probe,p=/dev/ttyS9,s=9600,b=,a=1|.|")
+            Assert.StartsWith("n=probe,p=/dev/ttyS9,", other.text)
 
             Assert.Same(extd.portlist.d("COM9"), portd.findcfg("-1_COM9"))
             extd.autobot = New portd
