@@ -100,6 +100,7 @@ Public Class xmldocument2
         t.XmlResolver = Nothing
         lineinfo = t
         MyBase.Load(lineinfo)
+        t.Close()
         lineinfo = Nothing
         Return True
     End Function

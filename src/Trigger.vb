@@ -125,7 +125,7 @@ Public Class Trigger
                         Case opModeE.value
                             s = String.Format("{0}{1}{2}", gc.name, compareValueC(compare), If(mode = modeE.auto, "auto", gc.tostrn(Me.value)))
                         Case opModeE.rs232
-                            s = String.Format("{0}(mode=rs232,bit={1},baud={2},x{3}{4}){5}", gc.name, bit, baud, compareValueC(compare), value)
+                            s = String.Format("{0}(mode=rs232,bit={1},baud={2})", gc.name, bit, baud)
                     End Select
                     gc = Nothing
                 End If
@@ -159,7 +159,7 @@ Public Class Trigger
                             Case opModeE.value
                                 s = String.Format("{0}{1}{2}", gc.name, compareValueC(compare), If(mode = modeE.auto, "auto", gc.tostrn(If(extd.mode = extD.modeE.dso, Me.value, Me.ch.ext.div(Me.value)))))
                             Case opModeE.rs232
-                                s = String.Format("{0}(mode=rs232,bit={1},baud={2},x{3}{4}){5}", gc.name, bit, baud, compareValueC(compare), value)
+                                s = String.Format("{0}(mode=rs232,bit={1},baud={2})", gc.name, bit, baud)
                         End Select
                         gc = Nothing
                     End If
@@ -230,6 +230,7 @@ Public Class Trigger
                 Else
                     Me.value = extd.unsciU(value.Substring(ei + 1), Me.ch.ext)
                 End If
+                If ext Then extval = Me.value
             ElseIf (value.Chars(ei) = "[" And value.Chars(vl - 1) = "]") Then 'multi bit
                 opMode = opModeE.multibit
                 ' fromVar reads all 32 positions, so the text between the brackets must be 32
@@ -243,6 +244,7 @@ Public Class Trigger
                 compare += compareE.bitX
             ElseIf value.Chars(ei) = "(" Then
                 opMode = opModeE.rs232
+                compare = compareE.bitX
                 p = value.Substring(ei + 1, vl - ei - 2).Split(","c)
                 For Each e As String In p
                     ps = e.Split("="c)

@@ -97,8 +97,8 @@ Public Class baseGraphV
     End Sub
     Overrides Function _updateRect(ByVal clip As Rectangle, Optional ByVal recurse As Boolean = True) As Boolean
         grid = scrR
-        ' maxp only ever grows, to at least half the screen width.
-        mygraph.maxp = Max(scrR.Width \ 2, mygraph.maxp)
+        ' maxp only ever grows, to at least the screen width.
+        mygraph.maxp = Max(scrR.Width, mygraph.maxp)
         MyBase._updateRect(clip, recurse)
     End Function
     ''' <summary>

@@ -129,7 +129,7 @@ Public Module globals
 
         Dim s As String = String.Format("XML from ({0}:{1}):{2}", extd.curxml, line, vbCrLF)
         cst += s.Length
-        Dim ss() As String = split(sr.ReadToEnd, vbCrLF)
+        Dim ss() As String = split(sr.ReadToEnd.Replace(vbCrLF, vblf), vblf)
         Dim s2 As String = ss(line - 1)
         clen = s2.Length
         s += s2

@@ -65,6 +65,8 @@ Public Class GraphTests
         Assert.Equal("20,10", px.GetAttribute("location"))
         Assert.Equal("600,360", px.GetAttribute("size"))
         Assert.Equal("640,400", x.GetAttribute("size"))
+        x.OwnerDocument.AppendChild(x)
+        x.OwnerDocument.Save(extd.curxml)
 
         g._ToScreen(New Rectangle(0, 0, 1280, 800), False)
         Assert.Equal(New Rectangle(40, 20, 1200, 720), p.scrR)
@@ -74,13 +76,15 @@ Public Class GraphTests
     <Fact>
     Public Sub LayoutErrorsCarryTheXmlLine()
         init()
-        Dim ex = Assert.Throws(Of xmlEx)(Function() load("<graphV name=""dso"">" & vbCrLf & "  <plot />" & vbCrLf & "  <dial />" & vbCrLf & "</graphV>"))
-        Assert.Equal(3, ex.line)
-        Assert.Contains("dial", ex.Message)
-        Dim st, ln As Integer
-        Dim quote = getxmlfromline(ex.line, st, ln)
-        Assert.EndsWith("  <dial />", quote)
-        Assert.Equal(10, ln)
+        For Each nl In {vbCrLf, vbLf}
+            Dim ex = Assert.Throws(Of xmlEx)(Function() load("<graphV name=""dso"">" & nl & "  <plot />" & nl & "  <dial />" & nl & "</graphV>"))
+            Assert.Equal(3, ex.line)
+            Assert.Contains("dial", ex.Message)
+            Dim st, ln As Integer
+            Dim quote = getxmlfromline(ex.line, st, ln)
+            Assert.EndsWith("  <dial />", quote)
+            Assert.Equal(10, ln)
+        Next
     End Sub
 
     <Fact>
@@ -103,6 +107,13 @@ Public Class GraphTests
         Next
         Assert.InRange(n, p.grid.Height \ 4, p.grid.Height)
         Assert.InRange(extd.unsci(g.curxs(2)), 0.059, 0.061)
+
+        ' a plot wider than 2000 px
+        g._ToScreen(New Rectangle(0, 0, 2600, 1625), False)
+        paint(g, 2)
+        Assert.Equal(p.grid.Width, g.rightx)
+        Assert.True(g.ch(1).forx.Length > p.grid.Width)
+        Assert.InRange(g.ch(1).forx(g.rightx), 1.0, 399.0)
     End Sub
 
     <Fact>
@@ -162,6 +173,7 @@ Public Class GraphTests
         Dim g = scope("lsa:view=sq")
         paint(g, 2)
         g.grmode = graphV.graphe.manual
+        g.tr.cfgstr = "ramp(mode=rs232,bit=3,baud=9600)"
         Dim text = d.cfg.getcfgtext(d, "", g, "{0}:{1}{2}")
         Assert.Contains("dso:view=[sq(offset=50,scale=50),ramp(", text)
         Assert.Contains("cursors=[on,0.200,0.800,off,0.200,0.800]", text)
@@ -172,6 +184,7 @@ Public Class GraphTests
         g2.layoutwithcfg()
         Assert.Equal(g.viewS, g2.viewS)
         Assert.Equal(g.cursS, g2.cursS)
+        Assert.Equal("ramp(mode=rs232,bit=3,baud=9600)", g2.tr.cfgstr)
         Assert.Equal(graphV.graphe.manual, CType(g2.grmode, graphV.graphe))
     End Sub
 

@@ -14,7 +14,7 @@ Public Class TriggerTests
     Public Sub CfgstrReadsAndWritesEachForm()
         Dim g = graph("[sq,flags]", "var:sq,flags")
         Dim tr = g.tr
-        For Each s In {"sq>50", "sq<20!", "flags[3]r", "flags[" & New String("x"c, 28) & "1rf0]"}
+        For Each s In {"sq>50", "sq<20!", "flags[3]r", "sq(mode=rs232,bit=2,baud=9600)", "flags[" & New String("x"c, 28) & "1rf0]"}
             tr.cfgstr = s
             Assert.Equal(s, tr.cfgstr)
         Next
@@ -25,16 +25,18 @@ Public Class TriggerTests
         Assert.Equal("sq<20.", tr.statstr)
         tr.cfgstr = "sq(mode=rs232,bit=2,baud=9600)"
         Assert.Equal({2, 9600}, {tr.bit, tr.baud})
+        Assert.Equal("sq(mode=rs232,bit=2,baud=9600)", tr.statstr)
         tr.cfgstr = ""
         Assert.False(tr.isactive)
         Assert.Equal("", tr.cfgstr)
 
         extd.mode = ExtData.modeE.dso
-        Trigger.extval = 1.5
-        tr.cfgstr = "EXT>1.5+t1000"
+        Trigger.extval = 2.5
+        tr.cfgstr = "EXT>-4+t3000"
         Assert.True(tr.ext)
-        Assert.Equal(1000, tr.horz)
-        Assert.Equal("EXT>1.500+t1000", tr.cfgstr)
+        Assert.Equal(3000, tr.horz)
+        Assert.Equal("EXT>-4.000+t3000", tr.cfgstr)
+        Assert.Equal(-4.0, CDbl(tr.getExtLevel(0, 2)))
         Assert.Equal(traceD.SourceENUM.clk, CType(tr.getSource(0, 1), traceD.SourceENUM))
     End Sub
 
@@ -130,6 +132,8 @@ Public Class TriggerTests
         g.tr.cfgstr = "flags[4]r"
         g.tr.legendLSA(gfx, f, New Rectangle(0, 0, 200, 110), g.ch(1))
         Assert.True(count(bmp) > named)
+        g.tr.cfgstr = "flags(mode=rs232,bit=4,baud=9600)"
+        g.tr.legendLSA(gfx, f, New Rectangle(0, 0, 200, 110), g.ch(1))
     End Sub
 
     Private Shared Function count(ByVal bmp As Bitmap) As Integer
