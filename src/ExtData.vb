@@ -122,7 +122,7 @@ Public MustInherit Class ExtData
     Public fzdata() As Integer = New Integer(0 To 400) {}
     Public allmem() As Byte = New Byte(0 To 33000) {}
     Public qslen As Integer
-    Public tv As extArray
+    Public tv As New extArray(Nothing)
     Public fzlen As Integer
     Public memptr As Integer
     Public qsptr As Integer
@@ -475,7 +475,7 @@ Public MustInherit Class ExtData
         ' tidx is the caller's own read position in the ring buffer, and it is advanced to the
         ' writer's index. The else branch joins the tail up to 5000 with the head up to
         ' termIdx. ASCII decoding turns bytes above 127 into "?".
-        If extd.termIdx > tidx Then
+        If extd.termIdx >= tidx Then
             b = a.GetString(extd.terminalIn, tidx, extd.termIdx - tidx)
         Else
             ' The buffer wraps at 5000, even though terminalIn has 5001 bytes.

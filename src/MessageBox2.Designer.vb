@@ -90,7 +90,7 @@ Partial Class MessageBox2
         Me.AcceptButton = Me.OK_Button
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.CancelButton = Me.Yes_Button
+        Me.CancelButton = Me.CanButton
         Me.ClientSize = New System.Drawing.Size(262, 114)
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.TableLayoutPanel1)

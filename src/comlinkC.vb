@@ -67,9 +67,9 @@ Public MustInherit Class ComlinkC
     ''' 2000000 is created when no customization exists.
     ''' </summary>
     Public Function connect() As Boolean
-        If d.custom Is Nothing Then
-            d.custom = New customC.nodeC("Propeller")
-            d.custom.maxbaud = 2000000
+        If myd.custom Is Nothing Then
+            myd.custom = New customC.nodeC("Propeller")
+            myd.custom.maxbaud = 2000000
         End If
 
         If extd.stresult Then Return False
@@ -90,7 +90,7 @@ Public MustInherit Class ComlinkC
             myd.lresult.config = ""
             iomode = iom.ReadCfg
             If havecfg() Then
-                d.lresult.logm(getIOStats(False))
+                myd.lresult.logm(getIOStats(False))
                 myd.connected = True
                 ' connectid is 0 only when the received configuration equals extd.cfgcurrent
                 ' element by element and bit 0 of conduitstate is set. Otherwise it is 1.
@@ -123,10 +123,10 @@ Public MustInherit Class ComlinkC
             Select Case i
                 Case 1
                     rxover += 1
-                    d.lresult.logm("RXOver at packet " & packetn)
+                    myd.lresult.logm("RXOver at packet " & packetn)
                 Case 2
                     overrun += 1
-                    d.lresult.logm(String.Format("Overrun at {0}:{1}", packetn, overrun))
+                    myd.lresult.logm(String.Format("Overrun at {0}:{1}", packetn, overrun))
                 Case Else
                     ioErr += 1
             End Select
@@ -172,10 +172,10 @@ LP1:
                         Sendcmd(cmd.cfg, True)
                     End If
                     Thread.Sleep(50)
-                    If overrun > 0 AndAlso d.com._port.baudrate > 500000 Then
+                    If overrun > 0 AndAlso myd.com._port.baudrate > 500000 Then
                         myd.lresult.logm("Switched to slower baud:" & n & " because rxover=" & overrun)
                         myd.com._port.discardinbuffer()
-                        d.com._port.baudrate = 500000
+                        myd.com._port.baudrate = 500000
                         overrun = 0
                         cfg = Nothing
                         GoTo LP1
@@ -287,8 +287,8 @@ LP1:
         End If
     End Sub
     ''' <summary>
-    ''' Always returns True. s is set only after 3 s connected and after enough time for 5 samples.
-    ''' With samplehz 0 the floating division gives infinity, so nothing is checked.
+    ''' Returns False when it sets s. s is set only after 3 s connected and after enough time for 5
+    ''' samples. With samplehz 0 the floating division gives infinity, so nothing is checked.
     ''' </summary>
     Public Function is_ok(ByRef s$) As Boolean
         Dim tt = CInt(DateTime.Now.Subtract(connectSince).TotalSeconds)
@@ -301,7 +301,7 @@ LP1:
         Else
             Return True
         End If
-        Return True
+        Return False
     End Function
     Public Function getIOStats(Optional checkconn As Boolean = True) As String
         If checkconn AndAlso Not myd.connected Then Return "Not connected"
@@ -311,7 +311,7 @@ LP1:
             ",rxMism,rxStartSync,rxContSync,rxBadSync,Overrun2,RX26", ","), vls() As Long = {bytesRcv \ 1000, _
             rcvError, rxover, overrun, ioErr, rxErr, rxEsc, rxMism, rxStartSync, rxContSync, rxBadSync, _
             overrun2, rx26}, second As Int32 = Math.Max(1, CInt(DateTime.Now.Subtract(connectSince).TotalSeconds))
-        If d.lresult.auto Then
+        If myd.lresult.auto Then
             For i = 0 To vls.Length - 1
                 If vls(i) > 0 Then ls.AppendFormat("{0}:{1}={2:f1}/s ", labels(i), vls(i), vls(i) / second)
             Next

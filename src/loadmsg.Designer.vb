@@ -130,10 +130,10 @@ Partial Class loadmsg
 
     End Sub
     Friend WithEvents OK_Button As System.Windows.Forms.Button
-    Friend WithEvents Message As System.Windows.Forms.Label
-    Friend WithEvents tip As System.Windows.Forms.TextBox
-    Friend WithEvents detail As System.Windows.Forms.TextBox
-    Friend WithEvents Link As System.Windows.Forms.LinkLabel
+    Public WithEvents Message As System.Windows.Forms.Label
+    Public WithEvents tip As System.Windows.Forms.TextBox
+    Public WithEvents detail As System.Windows.Forms.TextBox
+    Public WithEvents Link As System.Windows.Forms.LinkLabel
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents LinkLabel1 As System.Windows.Forms.LinkLabel
 

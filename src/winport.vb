@@ -12,6 +12,7 @@ Public Class winport
         Return sp.IsOpen
     End Function
     Public Overrides Sub OpenStream(ByVal _dodata As iod, ByVal _doerr As iod, ByVal baud As Integer, ByVal _b() As Byte)
+        StopStream()
         keep(_dodata, _doerr, baud, _b)
         AddHandler sp.DataReceived, AddressOf received
         AddHandler sp.ErrorReceived, AddressOf ioerror

@@ -19,6 +19,12 @@ Public Class formT
         result = f.DialogResult
     End Sub
     Public Shared Sub click(ByVal f As Form, ByVal name As String)
+        If name = "Escape" Then
+            Dim m = Message.Create(f.Handle, &H100, New IntPtr(Keys.Escape), IntPtr.Zero)
+            Dim focused As Control = If(f.ActiveControl, f)
+            focused.PreProcessMessage(m)
+            Return
+        End If
         Dim c = f.Controls.Find(name, True)(0)
         If TypeOf c Is LinkLabel Then
             Dim ll = DirectCast(c, LinkLabel)
@@ -66,7 +72,9 @@ Public Class DialogTests
         MessageBox2.Show("sure?", "t", MessageBoxButtons.OKCancel, fin)
         f.press(0) = "OK_Button"
         MessageBox2.Show("sure?", "t", MessageBoxButtons.OKCancel, fin)
-        Assert.Equal({DialogResult.No, DialogResult.Yes, DialogResult.Cancel, DialogResult.OK}, got.ToArray)
+        f.press(0) = "Escape"
+        MessageBox2.Show("Erase the board?", "Erase", MessageBoxButtons.YesNoCancel, fin)
+        Assert.Equal({DialogResult.No, DialogResult.Yes, DialogResult.Cancel, DialogResult.OK, DialogResult.Cancel}, got.ToArray)
     End Sub
 
     Private Shared Function errform() As ErrMsg
@@ -115,10 +123,25 @@ Public Class DialogTests
 
     <Fact>
     Public Sub LoadMessageViewsTheLog()
-        Dim f = host("LinkLabel1", "OK_Button")
+        Dim f = host("LinkLabel1", "Link", "OK_Button")
+        Dim opened = IO.Path.GetTempFileName(), script = IO.Path.GetTempFileName()
+        IO.File.Delete(opened)
+        IO.File.WriteAllText(script, "#!/bin/sh" & vbLf & "touch " & opened & vbLf)
+        Process.Start("chmod", "+x " & script).WaitForExit()
         Dim m As New loadmsg With {.log = "line 1"}
+        m.Message.Text = "Loaded"
+        m.tip.Text = "Press reset"
+        m.detail.Text = "3 files"
+        m.Link.Text = script
         f.showdialog2(m)
         Assert.Equal(DialogResult.OK, f.result)
         Assert.Equal({"Connection Log:line 1"}, DirectCast(extd, dataT).seen)
+        Dim until = Date.Now.AddSeconds(5)
+        While Not IO.File.Exists(opened) AndAlso Date.Now < until
+            Threading.Thread.Sleep(20)
+        End While
+        Assert.True(IO.File.Exists(opened))
+        IO.File.Delete(opened)
+        IO.File.Delete(script)
     End Sub
 End Class

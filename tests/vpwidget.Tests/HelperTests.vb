@@ -56,6 +56,13 @@ Public Class HelperTests
         Dim tidx As Integer = 4997
         Assert.Equal("XYZab", x.getterminal(tidx))
         Assert.Equal(2, tidx)
+        Assert.Equal("", x.getterminal(tidx))
+        Dim bo As Integer
+        Dim dv As New hostDevice
+        dv.dat.array(3).init(&H500, 8, 0, bo)
+        Assert.Equal(32, x.tv.len)
+        Assert.Same(dv.dat.array(3).data, x.tv.data)
+        Assert.Equal(8, x.tv.data.Length)
 
         Dim t = x.getTimes
         Assert.Equal(25, t.Length)

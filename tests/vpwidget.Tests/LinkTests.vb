@@ -60,8 +60,8 @@ Public Class portT
 End Class
 
 ''' <summary>
-''' A link as a program writes one: it records what is sent and answers a configuration request
-''' with the board's configuration.
+''' A link as a program writes one: it streams from its port and records what is sent. Its board
+''' answers a configuration request with its configuration, or with an overrun above 500000 baud.
 ''' </summary>
 Public Class linkT
     Inherits ComlinkC
@@ -75,9 +75,13 @@ Public Class linkT
     Public Overrides Function tostr() As String
         Return "test link"
     End Function
+    Public Overrides Sub InitStream()
+        _port.OpenStream(Nothing, AddressOf doerr, _port.baudrate, New Byte(99) {})
+    End Sub
     Public Overrides Sub Send(ByVal bp As Integer, ByVal sI As Integer, Optional ByVal doflush As Boolean = False)
         sent.Add({bp, sI})
-        If bp = 0 AndAlso sI = cmd.cfg Then cfg = board
+        If bp <> 0 OrElse sI <> cmd.cfg Then Return
+        If _port IsNot Nothing AndAlso _port.baudrate > 500000 Then doerr(2) Else cfg = board
     End Sub
 End Class
 
@@ -172,6 +176,34 @@ Public Class LinkTests
         Assert.Equal(0, dv.lresult.connectid)
         link.pause()
         Assert.Equal({0, CInt(ComlinkC.cmd.pause)}, link.sent(link.sent.Count - 1))
+        Dim s As String = Nothing
+        extd.samplehz = 100
+        link.connectSince = Date.Now.AddSeconds(-10)
+        Assert.False(link.is_ok(s))
+        Assert.Equal("No data received", s)
+
+        ' a second device's link works on its own device and port
+        link._port.baudrate = 2000000
+        Dim dv2 As New hostDevice
+        Dim link2 As New linkT(dv2, 1)
+        link2._port = New portT With {.rate = 2000000}
+        Assert.True(link2.connect())
+        Assert.Equal({2000000, 500000}, {link._port.baudrate, link2._port.baudrate})
+        Assert.Contains("Overrun at", dv2.lresult.getlog)
+        Assert.DoesNotContain("Overrun at", dv.lresult.getlog)
+        Assert.Equal(2000000, dv2.custom.maxbaud)
+        dv2.lresult.auto = True
+        Assert.DoesNotContain("Packet Length", link2.getIOStats)
+
+        ' connecting twice over one winport counts each serial error once
+        link2._port = New winport
+        link2.connect()
+        link2.connect()
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim sp = GetType(winport).GetField("sp", flags).GetValue(link2._port)
+        Dim e = Activator.CreateInstance(GetType(IO.Ports.SerialErrorReceivedEventArgs), flags, Nothing, {IO.Ports.SerialError.Overrun}, Nothing)
+        sp.GetType.GetMethod("OnErrorReceived", flags).Invoke(sp, {e})
+        Assert.Equal(1, link2.overrun)
 
         link.board = Nothing
         Assert.False(link.connect())
