@@ -151,6 +151,8 @@ Public Class datac
                     ach.setScale()
 
                     If .acdcMode = extch.couplinge.ac Then
+                        ' Each channel's mean starts from zero.
+                        fac = 0
                         Dim ci = nowintidx + ach.boffset
                         Dim sm As Integer = myd.cfg.wirePacketLen
                         ' E.g. qslen 4000 gives a step of 10.

@@ -297,9 +297,8 @@ Public Class extch
 
         Get
             Dim s, pro As String
-            ' Reading this property writes offset back to origOffset, so any offset set by
-            ' setScale is dropped. ToString reads it too.
-            offset = origOffset
+            ' The formula is written with the parsed origOffset, and the offset that setScale or
+            ' doAC set stays in use. ToString reads it too.
             s = ""
             pro = ""
             If replScale IsNot Nothing Then
@@ -323,10 +322,10 @@ Public Class extch
                         s = "-{" + replOffset.name + "}"
                 End Select
             Else
-                If offset > 0.0 Then
-                    s = "+" + offset.ToString()
-                ElseIf offset < 0.0 Then
-                    s = offset.ToString()
+                If origOffset > 0.0 Then
+                    s = "+" + origOffset.ToString()
+                ElseIf origOffset < 0.0 Then
+                    s = origOffset.ToString()
                 Else
                     s = ""
                 End If
@@ -377,12 +376,12 @@ Public Class extch
             replscmode = 0
             replofmode = 0
 
-            ' Any u marks the channel unsigned and is then handled as x.
-            m = Regex.Match(value, "u")
+            ' Any u outside {..} marks the channel unsigned and is then handled as x.
+            m = Regex.Match(value, "u(?![^{]*})")
             isuns = False
             If m.Success Then
                 isuns = True
-                value = value.Replace("u", "x")
+                value = Regex.Replace(value, "u(?![^{]*})", "x")
             End If
             ' Only plain decimals are matched before /x and after x. An exponent form in those
             ' places leaves text behind and fails the final check.
@@ -482,12 +481,11 @@ Public Class extch
         If Me.fstr <> "" Then l.Add("f=" + fstr)
         If blength <> 4 Or Me.base = -1 Then
             l.Add("string=" & blength)
-        Else
-            If type = typeE.frame And base <> 16 Then
-                l.Add("base=" & base)
-            End If
-            If Not Me.isframe And base <> 10 Then l.Add("base=" & base)
         End If
+        If type = typeE.frame And base <> 16 Then
+            l.Add("base=" & base)
+        End If
+        If Not Me.isframe And base <> 10 Then l.Add("base=" & base)
         If Not Double.IsNaN(minv) Then l.Add("min=" & minv)
         If Not Double.IsNaN(maxv) Then l.Add("max=" & maxv)
         If islog Then l.Add("mode=log")
@@ -645,6 +643,8 @@ Public Class channelBits
         Dim l As New List(Of String)
 
         For i = st To e - 1
+            ' Bits that do not run on one by one are listed, not written as a range.
+            If bitMap(i) <> bitMap(st) + i - st Then useg = True
             If bitName(i) > "" AndAlso Not Char.IsDigit(bitName(i), 0) Then
                 l.Add(String.Format("{0}{1}", bitMap(i), bitName(i)))
                 useg = True

@@ -199,7 +199,7 @@ Public Class vpcfgC
                                 c.boffset = ofs
                                 c.addr = varptr + ofs * 4
                                 ofs = ofs + c.blength \ 4
-                                .numCh = Math.Max(v, .numCh - c.blength \ 4 - 1)
+                                .numCh = Math.Max(v, .numCh - c.blength \ 4 + 1)
                                 c.base = -1
                             Else
                                 c.boffset = ofs
@@ -222,7 +222,7 @@ Public Class vpcfgC
                     Catch eo As Exception
                         ' Errors other than vpcfgex are wrapped with the text of the failing
                         ' channel.
-                        Throw New vpcfgex("Problem configuring channel:" & value(i) & ":" & eo.Message)
+                        Throw New vpcfgex("Problem configuring channel:" & If(i < value.Count, value(i), c.name) & ":" & eo.Message)
                     End Try
                 Next
 
@@ -544,7 +544,7 @@ Public Class vpcfgC
         For Each c As Char In s
             Select Case state
                 Case 2
-                    If c >= "0"c And c <= "3"c Then
+                    If c >= "0"c And c <= "2"c Then
                         q.Append(sc(asc(c) - asc("0"c)))
                         state = 0
                     Else
@@ -556,7 +556,7 @@ Public Class vpcfgC
                     If c = "."c Then
                         state = 2
                     Else
-                        q.Append("." & CStr(c))
+                        q.Append("\" & CStr(c))
                         state = 0
                     End If
                 Case 0
@@ -660,7 +660,7 @@ Public Class vpcfgC
                 depth -= 1
             ElseIf c = "="c AndAlso depth = 0 Then
                 v = s.Substring(i + 1)
-                Return s.Substring(0, i - 1)
+                Return s.Substring(0, i)
             End If
         Next
         Return s

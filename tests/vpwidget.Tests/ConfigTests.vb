@@ -33,8 +33,10 @@ Public Class ConfigTests
         Assert.Equal("demo", again.cfg.title)
         Assert.Equal("main", again.cfg.cfgstring("start"))
         Assert.Equal("view=[sq,ramp],timescale=10ms", again.cfg.cfgstring("dso"))
+        again.cfg.cfglist("dso") = New List(Of String) From {"view=sq"}
+        Assert.Equal("view=sq", again.cfg.cfgstring("dso"))
 
-        Dim dv2 = init("var:pwm(addr=64,sz=2),duty(addr=68,f=x/2,unit=%)")
+        Dim dv2 = init("var:pwm(addr=64,sz=2),duty(addr=68,f=x/2,unit=%),txt(addr=72,base=-1)")
         Assert.Equal("5", dv2.dat.ch(0).inbase(5, False))
         text = dv2.cfg.getcfgtext(dv2, "main", Nothing, "{0}:{1}{2}")
         again = init(vpwidget.globals.split(text, vpwidget.globals.vbCrLF))
@@ -70,6 +72,13 @@ Public Class ConfigTests
             Assert.Equal({16, 2}, {.base, .type})
             Assert.True(.isframe)
         End With
+
+        ' a two-word variable leaves the words after it to generated channels
+        dv = init()
+        dv.cfg.varlen = 20
+        dv.cfg.process(dv, {"var:a,s(string=8)"})
+        Assert.Equal({"a", "s", "v1", "v2"}, dv.dat.ch.ConvertAll(Function(c) c.name))
+        Assert.Equal({0, 1, 3, 4}, dv.dat.ch.ConvertAll(Function(c) c.boffset))
     End Sub
 
     <Theory>
@@ -98,10 +107,10 @@ Public Class ConfigTests
         Assert.Equal("u", dv.dat.ch(2).fstr)
         Assert.Equal("-0.25*x", dv.dat.ch(3).fstr)
 
-        dv = init("var:volts,gain(f=3*x+{volts}),loss(f=3*x-{volts})")
+        dv = init("var:volume,gain(f=3*x+{volume}),loss(f=3*x-{volume})")
         Assert.Equal({0, 1}, {dv.dat.ch(1).replofmode, dv.dat.ch(2).replofmode})
-        Assert.Equal("3*x+{volts}", dv.dat.ch(1).fstr)
-        Assert.Equal("3*x-{volts}", dv.dat.ch(2).fstr)
+        Assert.Equal("3*x+{volume}", dv.dat.ch(1).fstr)
+        Assert.Equal("3*x-{volume}", dv.dat.ch(2).fstr)
     End Sub
 
     <Fact>
@@ -133,6 +142,20 @@ Public Class ConfigTests
         dv.dat.vals(dv.dat.nowintidx + 1) = 7
         dv.dat.doAC()
         Assert.Equal({23.0, 3.0, -3.0}, {dv.dat.ch(2).div(10), dv.dat.ch(3).div(9), dv.dat.ch(4).div(9)})
+
+        ' an AC control channel's value stays out of the next AC channel's mean
+        dv = init()
+        dv.cfg.varlen = 4
+        dv.cfg.process(dv, {"var:a,f(acdc=ac),n(decode=a[0..3],acdc=ac)"})
+        Assert.Equal(extch.dtypeC.float, CType(dv.dat.ch(1).type, extch.dtypeC))
+        dv.dat.ch(1).editValue = 5
+        dv.cfg.wirePacketLen = 1
+        For i As Integer = 0 To 400
+            dv.dat.vals(i) = &H1A
+        Next
+        dv.dat.nowintidx = 300
+        dv.dat.doAC()
+        Assert.Equal(-10.0, dv.dat.ch(2).offset)
     End Sub
 
     <Fact>
@@ -155,6 +178,8 @@ Public Class ConfigTests
         Assert.Equal({0, 1, 2, 3, 4, 7}, cb.bitMap)
         Assert.Equal(3, cb.numbitgroups)
         Assert.Equal(CInt(&H80), cb.bitmask(5))
+        cb.bitStr = "[ctl[0,2,5]]"
+        Assert.Equal("[ctl[0,2,5]]", cb.bitStr)
 
         Dim e As New editCh
         e.parse("speed(mode=[textbox,scroller],view=flags,default=2.5,label=[Speed])")
