@@ -302,7 +302,8 @@ Public MustInherit Class ExtData
                 Dim str7 As String = String.Format(str6, str4, current1.name, str5)
                 Dim bytes2() As Byte = Encoding.UTF8.GetBytes(str7)
                 requestStream.Write(bytes2, 0, bytes2.Length)
-                requestStream.Write(current1.data, 0, current1.data.Length)
+                ' An empty file leaves data as Nothing and sends an empty part.
+                If current1.data IsNot Nothing Then requestStream.Write(current1.data, 0, current1.data.Length)
                 requestStream.Write(bytes, 0, bytes.Length)
                 num += 1
             End If
@@ -325,6 +326,8 @@ Public MustInherit Class ExtData
             stream = response.GetResponseStream()
             streamReader = New StreamReader(stream)
             end2 = streamReader.ReadToEnd()
+            streamReader.Close()
+            response.Close()
             Return end2
         Catch ex As Exception
             If response IsNot Nothing Then
@@ -793,14 +796,14 @@ Public MustInherit Class ExtData
         Public Sub New(ByVal n As String, ByVal v As String)
             Dim length As Integer
             Dim fileInfo As FileInfo = New FileInfo(v)
-            Dim fileStream As FileStream = fileInfo.OpenRead()
-            length = CInt(fileStream.Length)
-            ' An empty file leaves data as Nothing.
-            If length > 0 Then
-                ReDim data(0 To length - 1)
-                fileStream.Read(data, 0, length)
-                fileStream.Close()
-            End If
+            Using fileStream As FileStream = fileInfo.OpenRead()
+                length = CInt(fileStream.Length)
+                ' An empty file leaves data as Nothing.
+                If length > 0 Then
+                    ReDim data(0 To length - 1)
+                    fileStream.Read(data, 0, length)
+                End If
+            End Using
             name = n
         End Sub
     End Class

@@ -173,9 +173,10 @@ LP1:
                     End If
                     Thread.Sleep(50)
                     If overrun > 0 AndAlso myd.com._port.baudrate > 500000 Then
+                        n = 500000
                         myd.lresult.logm("Switched to slower baud:" & n & " because rxover=" & overrun)
                         myd.com._port.discardinbuffer()
-                        myd.com._port.baudrate = 500000
+                        myd.com._port.baudrate = n
                         overrun = 0
                         cfg = Nothing
                         GoTo LP1

@@ -130,10 +130,10 @@ Public Module globals
         Dim s As String = String.Format("XML from ({0}:{1}):{2}", extd.curxml, line, vbCrLF)
         cst += s.Length
         Dim ss() As String = split(sr.ReadToEnd.Replace(vbCrLF, vblf), vblf)
+        sr.Dispose()
         Dim s2 As String = ss(line - 1)
         clen = s2.Length
         s += s2
-        sr.Dispose()
         Return s
 
     End Function
@@ -389,7 +389,7 @@ Public Module globals
         If f.Underline Then
             s += "+u"
         End If
-        If s = "Arial.10" Then s = ""
+        If s = "Arial_10" Then s = ""
         Return s
     End Function
 

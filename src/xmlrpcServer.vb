@@ -96,6 +96,7 @@ Public Class xmlrpcServer
                 ' A failed request is answered with status 500 and the exception message.
                 RequestContext.Response.StatusCode = 500
                 RequestContext.Response.StatusDescription = ex.Message
+                RequestContext.Response.Close()
             End Try
         End Sub
 
@@ -141,7 +142,12 @@ Public Class xmlrpcServer
                 ' GetContext blocks until a request arrives, so running is only checked between
                 ' requests; requests are handled one at a time.
                 Dim context As HttpListenerContext = listener.GetContext()
-                svc.ProcessRequest(context)
+                Try
+                    svc.ProcessRequest(context)
+                Catch ex As Exception
+                    ' A request whose error answer fails too is dropped, and serving goes on.
+                    context.Response.Abort()
+                End Try
             End While
 
         Catch ex As Exception

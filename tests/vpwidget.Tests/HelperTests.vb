@@ -24,16 +24,19 @@ Public Class HelperTests
         th.Start()
         Dim fn = IO.Path.GetTempFileName()
         IO.File.WriteAllText(fn, "file body")
+        Dim empty = IO.Path.GetTempFileName()
         Dim nvc As New Specialized.NameValueCollection From {{"user", "ann"}}
-        Dim files As New List(Of ExtData.fileitem) From {New ExtData.fileitem("log.txt", fn), New ExtData.fileitem("none", CType(Nothing, Image))}
+        Dim files As New List(Of ExtData.fileitem) From {New ExtData.fileitem("log.txt", fn), New ExtData.fileitem("none", CType(Nothing, Image)), New ExtData.fileitem("empty.txt", empty)}
         Assert.Equal("stored", extd.HttpUploadFile(url, nvc, files))
         th.Join()
         lst.Close()
         IO.File.Delete(fn)
+        IO.File.Delete(empty)
         Dim boundary = contentType.Substring(contentType.IndexOf("boundary=") + 9)
         Assert.Contains("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""user""" & vbCrLf & vbCrLf & "ann", body)
         Assert.Contains("name=""ufile[]""; filename=""log.txt""" & vbCrLf & "Content-Type: text/text" & vbCrLf & vbCrLf & "file body", body)
         Assert.DoesNotContain("none", body)
+        Assert.Contains("filename=""empty.txt""" & vbCrLf & "Content-Type: text/text" & vbCrLf & vbCrLf & vbCrLf & "--" & boundary, body)
         Assert.EndsWith("--" & boundary & "--" & vbCrLf, body)
     End Sub
 
