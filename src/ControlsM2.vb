@@ -99,8 +99,11 @@ Public Class xmldocument2
         Dim t As New XmlTextReader(s)
         t.XmlResolver = Nothing
         lineinfo = t
-        MyBase.Load(lineinfo)
-        t.Close()
+        Try
+            MyBase.Load(lineinfo)
+        Finally
+            t.Close()
+        End Try
         lineinfo = Nothing
         Return True
     End Function

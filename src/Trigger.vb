@@ -200,7 +200,7 @@ Public Class Trigger
             For ei = 0 To value.Length - 1
                 If Not Char.IsLetterOrDigit(value(ei)) Then Exit For
             Next
-            If ei > value.Length Then Throw New Exception("Illegal trigger configuration: " + value)
+            If ei >= value.Length Then Throw New Exception("Illegal trigger configuration: " + value)
 
             Try
                 cs = value.Substring(0, ei) 'first non-alpha char
@@ -412,16 +412,18 @@ Public Class Trigger
         Dim gc As extch
         Try
             gc = Me.ch.ext
-            ' Auto sets the level to the mean of numpts samples spaced 2 * xs back from x. This
-            ' applies only to level compares (below bitP), not bit patterns.
+            ' Auto sets the level to the mean of up to numpts samples spaced 2 * xs back from x,
+            ' stopping at the start of the data. This applies only to level compares (below
+            ' bitP), not bit patterns.
             If mode = modeE.auto AndAlso compare < compareE.bitP Then
                 value = 0             'compute average value
                 xc = x : xd = xs * 2 : tt = 0
                 For i = 1 To numpts
+                    If xc < 0 Then Exit For
                     tt += d.dat.vals(CInt(xc \ d.dat.cconv) * d.dat.intspacket + gc.boffset)
                     xc -= xd
                 Next
-                value = tt / numpts 'put correct average data back
+                value = tt / (i - 1) 'put correct average data back
             End If
 
             ' This caps the scan so x never steps below 0. Example: x = 1000, xs = 300, numpts =
@@ -634,6 +636,7 @@ found:
                     g.DrawString(kstr, nf, mbrush(g1 Mod 21), x2, CInt(y), strFmtH) : y += ystep
                 Next
             Next
+            strFmtV.Dispose() : strFmtH.Dispose()
             If runMode = runModeE.off Then Return
             If opMode = opModeE.singlebit Or opMode = opModeE.rs232 Then
                 i = Array.IndexOf(bits.bitmap, bit)

@@ -108,7 +108,7 @@ Public Class baseGraphV
     ''' </summary>
     Public Sub updatescr()
         Dim miny, maxy As Double
-        Dim gc, g, c, sg As Integer
+        Dim gc, g, c, sg, fg As Integer
         Dim cury As Double
         Dim lastoff, curyp, ynact As Double
         If grid.Height = 0 Then Throw New vpex("Height must be non-zero", Nothing)
@@ -153,7 +153,6 @@ Public Class baseGraphV
                             End If
                             vscrscale(gc) = grid.Height / .cntPdiv / 10
                             vscroffset(gc) = grid.Bottom + miny * vscrscale(gc)
-                            gc += 1
                         Else
                             If .ext.acdcMode <> 2 Then
                                 If .cntPdiv = 0 Then .cntPdiv = 10
@@ -162,14 +161,14 @@ Public Class baseGraphV
                                 vscrscale(gc) = grid.Height / .cntPdiv / 10
                                 'y value to pin to
                                 .midy = grid.Y + CInt(grid.Height * (1 + c) / Max(1, sg + 1))
-                                If gc > 0 Then
+                                If c > 0 Then
                                     'if acdc=2, pin to pixel 0
                                     If extd.mode = 2 Then
                                         ' In extd.mode 2, later traces share the first trace's
                                         ' offset.
                                         curyp = Floor(.cntmid / .cntPdiv)
                                         ynact = Floor((.midy - cury) / (grid.Height / 10))
-                                        vscroffset(gc) = vscroffset(0)
+                                        vscroffset(gc) = vscroffset(fg)
 
                                     Else
                                         ' Later traces are offset by whole divisions from the
@@ -184,15 +183,18 @@ Public Class baseGraphV
                                     ' is the fractional part of cntmid in divisions and is used to
                                     ' align later traces with this trace's gridlines.
                                     cury = .midy
+                                    fg = gc
                                     lastoff = .cntmid / .cntPdiv
                                     lastoff -= Truncate(lastoff)
                                     vscroffset(gc) = cury + .cntmid * vscrscale(gc)
                                 End If
-                                gc += 1
                                 c += 1
                             End If
                         End If
                     End With
+                    ' Every channel keeps its own slot, so a channel with acdcMode 2 leaves one
+                    ' unused.
+                    gc += 1
                 Next
             End If
         End With
@@ -222,10 +224,10 @@ Public Class baseGraphV
         Return vscroffset(n) - val * vscrscale(n)
     End Function
     ''' <summary>
-    ''' Divides by vscrscale like scaleScrToVal, but rounds the result to Integer.
+    ''' The reverse of scaleScrToVal: multiplies by vscrscale and rounds the result to Integer.
     ''' </summary>
     Function scaleValtoScr(ByVal n As Integer, ByVal val As Integer) As Integer
-        Return val / vscrscale(n)
+        Return val * vscrscale(n)
     End Function
     Function scaleScrToVal(ByVal n As Integer, ByVal scrh As Integer) As Double
         Return scrh / vscrscale(n)
@@ -278,13 +280,13 @@ Public Class baseGraphV
         'Find current offset
         If mygraph.timefromleft Then
             ct = mygraph.timeoff
-            ctpix = grid.X - 2 * ct / mygraph.timePixel
+            ctpix = grid.X - ct / mygraph.timePixel
             If ctpix > grid.X And ctpix < grid.Right Then
                 If Not (mygraph.tr Is Nothing) AndAlso
                     mygraph.tr.source < mygraph.numch Then
                     Dim trvpix As Double
                     trvpix = valToScrY(mygraph.tr.source, mygraph.tr.value)
-                    If trvpix < grid.Y Or trvpix > grid.Bottom Then iscur = grid.Y + grid.Height \ 2
+                    If trvpix < grid.Y Or trvpix > grid.Bottom Then iscur = grid.Y + grid.Height \ 2 Else iscur = CInt(trvpix)
                     g.FillEllipse(Brushes.Yellow, CInt(ctpix) - 5, iscur - 5, 10, 10)
                 End If
 
@@ -646,7 +648,7 @@ Public Class baseGraphV
                 Next
                 range = val(steps) - start
                 For i = 1 To steps
-                    pix(i) = val(i) / range * gsize
+                    pix(i) = (val(i) - start) / range * gsize
 
                 Next
         End Select

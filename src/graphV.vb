@@ -221,6 +221,7 @@ Partial Public Class graphV
         For Each gc As graphCh In ch
             If gc.ext Is c Then
                 ch.Remove(gc)
+                numch -= 1
                 Exit For
             End If
         Next
@@ -516,7 +517,7 @@ Partial Public Class graphV
     End Function
 
     Public Function gettimeoffsetpix(ByVal varp As Integer, ByVal md As Integer)
-        Return modeRet(md, CDbl(gettimeoffset(2, varp)) / timePixel)
+        Return modeRet(md, CDbl(gettimeoffset(varp, 2)) / timePixel)
     End Function
     Public Function settimeoffsetpix(ByVal varp As Integer, ByVal v As String) As Boolean
         settimeoffset(varp, (val(v) * timePixel).ToString)
@@ -679,7 +680,7 @@ Partial Public Class graphV
                     ' and the far value.
                     If max < 0 Then max = 0 : avg = min / 2
                     If min > 0 Then min = 0 : avg = max / 2
-                    .lavg = .avg
+                    .lavg = avg
                     .lrng = (max - min) * numr
                     Try
                         Dim mmid As Double = .cntmid, mdiv As Double = .cntPdiv

@@ -382,8 +382,11 @@ Partial Public Class wc
         gp.AddLine(x, y + h - (radius * 2), x, y + radius)
         gp.AddArc(x, y, radius * 2, radius * 2, 180, 90)
         gp.CloseFigure()
-        g.FillPath(New SolidBrush(c), gp)
+        Using b As New SolidBrush(c)
+            g.FillPath(b, gp)
+        End Using
         g.DrawPath(Pens.Black, gp)
+        gp.Dispose()
     End Sub
     ''' <summary>
     ''' Outline only. d is the corner diameter: arcs sit in the corners of r, and the straight edges
@@ -1027,6 +1030,7 @@ Partial Public Class wc
                     labels(i) = ch.tostrn(labv(i))
                 Next
             Else
+                If sc = 0 Then sc = 1
                 For i = 0 To nlabels
                     val = extd.unsci(t(i)) * sc
                     labv(i) = val

@@ -71,6 +71,7 @@ Public Class GraphTests
         g._ToScreen(New Rectangle(0, 0, 1280, 800), False)
         Assert.Equal(New Rectangle(40, 20, 1200, 720), p.scrR)
         Assert.True(p.fontP.Size > p.fontr.Size * 1.9)
+
     End Sub
 
     <Fact>
@@ -85,6 +86,9 @@ Public Class GraphTests
             Assert.EndsWith("  <dial />", quote)
             Assert.Equal(10, ln)
         Next
+        IO.File.WriteAllText(extd.curxml, "<graphV name=""dso"">")
+        Assert.ThrowsAny(Of Xml.XmlException)(Function() New xmldocument2().Loadfile(extd.curxml))
+        IO.File.WriteAllText(extd.curxml, "<graphV />")
     End Sub
 
     <Fact>
@@ -99,6 +103,8 @@ Public Class GraphTests
         Assert.Equal("399V", g.meas(7))
         Assert.Equal(50.0, g.ch(0).cntPdiv)
         Assert.Equal(50.0, g.ch(0).cntmid)
+        ' the ramp (1 to 399) is centred halfway between zero and its top
+        Assert.Equal(199.5, g.ch(1).cntmid)
         ' the first cursor is a dotted line in its colour down the grid
         Dim cx As Integer = CInt(0.2 * p.grid.Width + p.grid.X)
         Dim n As Integer = 0
@@ -114,6 +120,47 @@ Public Class GraphTests
         Assert.Equal(p.grid.Width, g.rightx)
         Assert.True(g.ch(1).forx.Length > p.grid.Width)
         Assert.InRange(g.ch(1).forx(g.rightx), 1.0, 399.0)
+    End Sub
+
+    <Fact>
+    Public Sub TriggerMarkGroundedTraceAndSeriesSitOnTheGrid()
+        Dim g = scope()
+        Dim p = g.plots(0)
+        g.tr.cfgstr = "sq>50"
+        g.timescale = g.timescale
+        g.timeoffset = -g.timescale * 2.5
+        Dim bmp = paint(g, 2)
+        Dim minx = 9999, maxx = 0, miny = 9999, maxy = 0
+        For x As Integer = 0 To bmp.Width - 1
+            For y As Integer = 0 To bmp.Height - 1
+                If bmp.GetPixel(x, y).ToArgb = Color.Yellow.ToArgb Then
+                    minx = Math.Min(minx, x) : maxx = Math.Max(maxx, x) : miny = Math.Min(miny, y) : maxy = Math.Max(maxy, y)
+                End If
+            Next
+        Next
+        Assert.InRange((minx + maxx) / 2, p.grid.X + p.grid.Width / 4 - 2, p.grid.X + p.grid.Width / 4 + 2)
+        Assert.InRange((miny + maxy) / 2, p.valToScrY(0, 50) - 2, p.valToScrY(0, 50) + 2)
+
+        ' a grounded first trace leaves the later traces their own scale and offset
+        init("var:gnd(acdc=off),sq,ramp(f=2*x+1)", "dso:view=[gnd,sq,ramp],timescale=10ms")
+        g = load(layout)
+        g.layoutwithcfg()
+        g._ToScreen(New Rectangle(0, 0, 640, 400), True)
+        g.grmode = graphV.graphe.manual
+        paint(g, 2)
+        p = g.plots(0)
+        Assert.Equal(p.grid.Y + CInt(p.grid.Height / 3), p.valToScrY(1, g.ch(1).cntmid), 6)
+        Assert.Equal(p.grid.Height / g.ch(2).cntPdiv / 10, p.vscrscale(2))
+        Assert.InRange(p.valToScrY(2, g.ch(2).cntmid), p.grid.Y + p.grid.Height * 0.55, p.grid.Y + p.grid.Height * 0.78)
+
+        ' an exponential series runs from the start line to the far edge
+        Dim gd As New GridS With {.left = 0, .right = 100, .top = 10, .bottom = 80}
+        bmp = New Bitmap(120, 120)
+        Using gfx = Graphics.FromImage(bmp)
+            p.drawSeries(gfx, gd, 1, 3, 2, baseGraphV.seriesMode.exponential, "{0:G3}{1}", True, 0)
+        End Using
+        Dim rows = Enumerable.Range(0, 120).Where(Function(y) Enumerable.Range(0, 100).Any(Function(x) bmp.GetPixel(x, y).ToArgb = Color.Gray.ToArgb)).ToArray
+        Assert.Equal({10, 20, 40, 80}, rows)
     End Sub
 
     <Fact>
@@ -186,6 +233,9 @@ Public Class GraphTests
         Assert.Equal(g.cursS, g2.cursS)
         Assert.Equal("ramp(mode=rs232,bit=3,baud=9600)", g2.tr.cfgstr)
         Assert.Equal(graphV.graphe.manual, CType(g2.grmode, graphV.graphe))
+        g2.rmView(g2.ch(1).ext)
+        Assert.Equal(1, g2.numch)
+        Assert.Equal(g2.ch(0).ToString, g2.viewS)
     End Sub
 
     <Fact>
@@ -196,5 +246,13 @@ Public Class GraphTests
         Assert.Equal(0.005, g.timescale)
         Assert.Equal(0.005, CDbl(k.getFunc(k.varp, 2)))
         Assert.Contains(g.plots(0), extd.updatel)
+        paint(g, 1)
+        g.settimeoffsetpix(0, "40")
+        Assert.Equal(40.0, CDbl(g.gettimeoffsetpix(0, 2)), 6)
+
+        ' scale labels of a widget bound to a graph channel keep their values
+        g = load(layout.Replace("var=""timescale""", "var=""vert.0"" labels=""0,5,10"" labelmode=""scale"""))
+        g.layoutwithcfg()
+        Assert.Equal({0.0, 5.0, 10.0}, g.gChild(1).labv)
     End Sub
 End Class

@@ -69,6 +69,12 @@ Public Class TriggerTests
         tr.getValTrigger(x, 1000, 200)
         Assert.Equal(3899000L, x)
         Assert.Equal(1, tr.trigOK)
+        ' the auto level averages only the samples that exist near the start
+        tr.cfgstr = "sq>auto"
+        x = 120000
+        tr.getValTrigger(x, 1000, 200)
+        Assert.Equal(2500 / 61, tr.value, 6)
+        Assert.Equal(49000L, x)
     End Sub
 
     <Fact>
