@@ -113,9 +113,9 @@ Public Class baseGraphV
         Dim lastoff, curyp, ynact As Double
         If grid.Height = 0 Then Throw New vpex("Height must be non-zero", Nothing)
         With mygraph
-            ' grmode 2 fits each channel's ext range into ten divisions. NaN limits fall back to
+            ' Ranged mode fits each channel's ext range into ten divisions. NaN limits fall back to
             ' 0..100, and a zero or inverted range falls back to 10 per division.
-            If .grmode = 2 Then
+            If .grmode = graphV.graphe.ranged Then
                 For Each gch As graphCh In mygraph.ch
                     With gch
                         maxy = If(Double.IsNaN(.ext.maxv), 100, .ext.maxv)
@@ -236,18 +236,18 @@ Public Class baseGraphV
         Dim t As Double
         With mygraph.ch(c)
             ' Places the channel's value at the pointer column onto the pointer row. cntmid is
-            ' then stored through the same midy relation updatescr uses, and grmode 1 stops range
+            ' then stored through the same midy relation updatescr uses, and manual mode stops range
             ' mode from overwriting it.
             t = .forx(p.X - grid.X)
             vscroffset(c) = p.Y + t * vscrscale(c)
             .cntmid = (vscroffset(c) - .midy) / vscrscale(c)
-            mygraph.grmode = 1
+            mygraph.grmode = graphV.graphe.manual
         End With
     End Sub
     Sub changeTraceOffset(ByRef c As Integer, ByVal dPix As Double)
         Dim ex As Exception
         Try
-            mygraph.grmode = 1
+            mygraph.grmode = graphV.graphe.manual
             With mygraph.ch(c)
                 ' Positive dPix raises cntmid.
                 .cntmid += dPix / vscrscale(c)
@@ -737,8 +737,8 @@ Public Class baseGraphV
                 End If
                 .timescale = t
                 .timeoffset = toff
-                ' grmode 2 would recompute cntPdiv from the channel range.
-                .grmode = 1
+                ' Ranged mode would recompute cntPdiv from the channel range.
+                .grmode = graphV.graphe.manual
             End With
         End If
     End Sub
@@ -751,14 +751,14 @@ Public Class baseGraphV
         ' cursorpos 1-4 are returned negated, and _doclick and _doDrag read them back from
         ' extd.curmode.
         Select Case mygraph.cursorpos
-            Case 1, 2 : Return New moveres(Cursors.Cross, Me, -mygraph.cursorpos)
-            Case 3 : Return New moveres(Cursors.Hand, Me, -3)
-            Case 4
+            Case curpos.placeA, curpos.placeB : Return New moveres(Cursors.Cross, Me, -mygraph.cursorpos)
+            Case curpos.pan : Return New moveres(Cursors.Hand, Me, -curpos.pan)
+            Case curpos.zoom
                 ' zoom.X = 0 means no box is in progress. grid.X is at least two font heights, so
                 ' a box begun inside the grid has a nonzero X. If a box exists, a move applies it,
                 ' clears it, and then falls through to cursor hit testing.
                 If mygraph.zoom.X = 0 Then
-                    Return New moveres(Cursors.SizeAll, Me, -4)
+                    Return New moveres(Cursors.SizeAll, Me, -curpos.zoom)
                 Else
                     Me.doZoom()
                     mygraph.zoom.X = 0
@@ -802,15 +802,15 @@ Public Class baseGraphV
 
     Overrides Sub _doclick(ByVal p As System.Drawing.Point)
         Select Case -extd.curmode
-            Case 1, 2
+            Case curpos.placeA, curpos.placeB
                 mygraph.curx(-extd.curmode - 1) = cx(p.X)
                 mygraph.cury(-extd.curmode - 1) = cy(p.Y)
                 mygraph.curshow(0) = True
                 mygraph.curshow(1) = True
                 ' Only one placement happens per mode selection.
-                mygraph.cursorpos = 0
-            Case 3
-            Case 4
+                mygraph.cursorpos = curpos.none
+            Case curpos.pan
+            Case curpos.zoom
         End Select
     End Sub
     Overrides Function _doDrag(ByVal cp As Point, ByVal curP As Point, ByVal difs2 As Size) As System.Windows.Forms.Cursor
@@ -826,10 +826,10 @@ Public Class baseGraphV
             difs.Height = 0
         End If
         Select Case -extd.curmode
-            Case 1, 2
+            Case curpos.placeA, curpos.placeB
                 Me._doclick(cp)
                 Return Cursors.Cross
-            Case 3
+            Case curpos.pan
                 mygraph.curx(0) += difs.Width
                 mygraph.curx(1) += difs.Width
                 mygraph.cury(0) += difs.Height
@@ -837,7 +837,7 @@ Public Class baseGraphV
                 mygraph.cursinbounds()
                 extd.bigr = True
                 Return Cursors.Hand
-            Case 4
+            Case curpos.zoom
                 With mygraph
                     If .zoom.X = 0 Then
                         .zoom.Location = cp
@@ -895,7 +895,7 @@ Public Class baseGraphV
             End If
 
             'draw zoom rectangle
-            If .cursorpos = 4 And .zoom.X > 0 Then
+            If .cursorpos = curpos.zoom And .zoom.X > 0 Then
                 Dim r As Rectangle = .zoom
                 If r.Width < 0 Then
                     r.X += r.Width

@@ -883,16 +883,16 @@ Partial Public Class wc
             rr = New Rectangle(scrP(i), clicksz)
             With rr
                 If .Contains(p) Then
-                    Return New moveres(Cursors.Hand, Me, -16390 - i)
+                    Return New moveres(Cursors.Hand, Me, hm.pts - i)
                 End If
             End With
         Next
         If extd.imgresize.Contains(p) Then
-            Return New moveres(Cursors.SizeNWSE, Me, -16385)
+            Return New moveres(Cursors.SizeNWSE, Me, hm.resize)
         End If
         With New Rectangle(scrR.X, scrR.Y, scrR.Width, 10)
             If .Contains(p) Then
-                Return New moveres(Cursors.Hand, Me, -16389)
+                Return New moveres(Cursors.Hand, Me, hm.move)
             End If
         End With
         Return Nothing
