@@ -109,7 +109,7 @@ Public Class Trigger
         End Set
     End Property
     Function statstr() As String
-        Dim st, s As String
+        Dim s As String
         s = ""
         If runMode > runModeE.off Then
             Try
@@ -127,14 +127,12 @@ Public Class Trigger
                         Case opModeE.rs232
                             s = String.Format("{0}(mode=rs232,bit={1},baud={2})", gc.name, bit, baud)
                     End Select
-                    gc = Nothing
                 End If
                 s += If(runMode = runModeE.singleshot, ".", "")
-                If extd.mode = extD.modeE.dso Then
+                If extd.mode = ExtData.modeE.dso Then
                     s += gethorzstr()
                 End If
-                st = s
-                Return st
+                Return s
             Catch ex As Exception
                 Tracer("trigger getcfg:" + ex.Message, 1)
             End Try
@@ -143,7 +141,7 @@ Public Class Trigger
     End Function
     Property cfgstr() As String
         Get
-            Dim st, s As String
+            Dim s As String
             s = ""
             If runMode > runModeE.off Then
                 Try
@@ -157,18 +155,16 @@ Public Class Trigger
                             Case opModeE.multibit
                                 s = String.Format("{0}[{1}]", gc.name, New String(bitpattern))
                             Case opModeE.value
-                                s = String.Format("{0}{1}{2}", gc.name, compareValueC(compare), If(mode = modeE.auto, "auto", gc.tostrn(If(extd.mode = extD.modeE.dso, Me.value, Me.ch.ext.div(Me.value)))))
+                                s = String.Format("{0}{1}{2}", gc.name, compareValueC(compare), If(mode = modeE.auto, "auto", gc.tostrn(If(extd.mode = ExtData.modeE.dso, Me.value, Me.ch.ext.div(Me.value)))))
                             Case opModeE.rs232
                                 s = String.Format("{0}(mode=rs232,bit={1},baud={2})", gc.name, bit, baud)
                         End Select
-                        gc = Nothing
                     End If
                     ' "+t" carries the raw horz units that the setter parses back.
-                    If extd.mode = extD.modeE.dso Then
+                    If extd.mode = ExtData.modeE.dso Then
                         s &= "+t" & horz
                     End If
-                    st = s + If(runMode = runModeE.singleshot, "!", "")
-                    Return st
+                    Return s + If(runMode = runModeE.singleshot, "!", "")
                 Catch ex As Exception
                     Tracer("trigger getcfg:" + ex.Message, 1)
                 End Try
@@ -182,13 +178,13 @@ Public Class Trigger
             value = value.Trim
             value = value.Replace(" ", "") 'no spaces
             If value = "" Then
-                runMode = 0
+                runMode = runModeE.off
                 Return
             ElseIf value.EndsWith("!") Then
-                runMode = 2
+                runMode = runModeE.singleshot
                 value = value.Substring(0, value.Length - 1)
             Else
-                runMode = 1
+                runMode = runModeE.continuous
             End If
             Dim mh As System.Text.RegularExpressions.Match
             mh = System.Text.RegularExpressions.Regex.Match(value, "(.*)\+t(\d+)")
@@ -225,7 +221,7 @@ Public Class Trigger
             If compare > -1 Then 'ex. v1>0.5
                 opMode = opModeE.value
                 mode = If(value.Substring(ei + 1).StartsWith("auto"), modeE.auto, modeE.normal)
-                If extd.mode = extD.modeE.dso Then
+                If extd.mode = ExtData.modeE.dso Then
                     Me.value = extd.unsci(value.Substring(ei + 1))
                 Else
                     Me.value = extd.unsciU(value.Substring(ei + 1), Me.ch.ext)
@@ -308,7 +304,7 @@ Public Class Trigger
                 Loop While bit0 >= 0
                 mask = bi
                 ' A pattern of all 'x' turns the trigger off.
-                If bi = 0 Then runMode = 0
+                If bi = 0 Then runMode = runModeE.off
                 v1 = bo : v2 = b
                 compare = compareE.bitP
             Case opModeE.value
@@ -323,7 +319,6 @@ Public Class Trigger
         ' check clears it afterwards.
         extd.updateFrame()
         If extd.frametriggered Then extd.frametriggered = extd.frametriggered And runMode > runModeE.off
-        gc = Nothing
     End Sub
 
     Public Sub doLSAClick(ByVal b As Integer)
@@ -374,7 +369,7 @@ Public Class Trigger
     Public Sub confirmAmFrame()
         If Me.mygraph Is Nothing Then Return
         If extd.framegraph Is Nothing Then Return
-        If (extd.frametrigger Is Me) Or (extd.mode <> extD.modeE.dso) Then Return
+        If (extd.frametrigger Is Me) Or (extd.mode <> ExtData.modeE.dso) Then Return
         extd.frametrigger.runMode = runModeE.off
         extd.frametrigger = Me
         runMode = runModeE.off
@@ -495,7 +490,6 @@ found:
             If runMode = runModeE.singleshot And Not extd.singleshot Then
                 extd.singleshot = True
             End If
-            gc = Nothing
         Catch ex As Exception
             x = trStream
         End Try
@@ -510,12 +504,12 @@ found:
             Dim tt As Long = 0
             ' Auto level averages samples 0 to framesamples - 50.
             For i As Integer = 0 To d.cfg.framesamples - 50
-                Dim v As Integer = gc.decode(extD.qsdata(i))
+                Dim v As Integer = gc.decode(extd.qsdata(i))
                 tt += v : dc += 1
             Next
             Dim av As Double = tt / dc
             'now compute do the correct setval using the average val
-            If extd.mode = extD.modeE.dso Then
+            If extd.mode = ExtData.modeE.dso Then
                 value = gc.div(av)
             Else
                 If Math.Abs(av - value) > 0.01 Then 'important to do this to avoid triggering framechanged unless 
@@ -525,7 +519,7 @@ found:
         End If
         Dim dp As Integer = 0
         ' In DSO mode the auto level is still updated, but no frame search is done.
-        If extd.mode = extD.modeE.dso Then Return 0
+        If extd.mode = ExtData.modeE.dso Then Return 0
         Dim v0 As Integer = 0
         Dim vp As Integer
         Dim lastcount As Integer = d.cfg.framesamples
@@ -533,39 +527,39 @@ found:
             Case compareE.bitP, compareE.bitR, compareE.bitF
                 Return 0
             Case compareE.rise
-                vp = gc.decode(extD.qsdata(v0))
+                vp = gc.decode(extd.qsdata(v0))
                 For dp = v0 + 1 To lastcount
                     ' This local v1 hides the field v1 (the bit state). Here it is the decoded
                     ' sample.
-                    Dim v1 As Integer = gc.decode(extD.qsdata(dp))
+                    Dim v1 As Integer = gc.decode(extd.qsdata(dp))
                     If v1 > Me.value And vp <= value Then GoTo found
                     vp = v1
                 Next
             Case compareE.fall
-                vp = gc.decode(extD.qsdata(v0))
+                vp = gc.decode(extd.qsdata(v0))
                 For dp = v0 + 1 To lastcount
-                    Dim v1 As Integer = gc.decode(extD.qsdata(dp))
+                    Dim v1 As Integer = gc.decode(extd.qsdata(dp))
                     If v1 < Me.value And vp >= value Then GoTo found
                     vp = v1
                 Next
             Case compareE.equal
                 For dp = v0 + 1 To lastcount
-                    Dim v1 As Integer = gc.decode(extD.qsdata(dp))
+                    Dim v1 As Integer = gc.decode(extd.qsdata(dp))
                     If v1 = value Then GoTo found
                 Next
             Case compareE.greater
                 For dp = v0 + 1 To lastcount
-                    Dim v1 As Integer = gc.decode(extD.qsdata(dp))
+                    Dim v1 As Integer = gc.decode(extd.qsdata(dp))
                     If v1 > value Then GoTo found
                 Next
             Case compareE.less
                 For dp = v0 + 1 To lastcount
-                    Dim v1 As Integer = gc.decode(extD.qsdata(dp))
+                    Dim v1 As Integer = gc.decode(extd.qsdata(dp))
                     If v1 < value Then GoTo found
                 Next
             Case compareE.different
                 For dp = v0 + 1 To lastcount
-                    Dim v1 As Integer = gc.decode(extD.qsdata(dp))
+                    Dim v1 As Integer = gc.decode(extd.qsdata(dp))
                     If v1 <> value Then GoTo found
                 Next
         End Select
@@ -617,7 +611,7 @@ found:
             ' The height is split into numbits * 2 + 1 slots, and each bit uses two. Example:
             ' height 170 with 8 bits gives slots of 10, the first name 10 below the top, then one
             ' every 20.
-            x = grid.X : x1 = x + nf.Height : x2 = x1 + nf.Height * 2 : ystep = CDbl(grid.Height) / (bits.numbits * 2 + 1)
+            x = grid.X : x1 = x + nf.Height : x2 = x1 + nf.Height * 2 : ystep = grid.Height / (bits.numbits * 2 + 1)
             ybase = grid.Y + ystep : ystep *= 2
             strFmtV = New StringFormat
             strFmtH = New StringFormat
@@ -628,12 +622,12 @@ found:
             Dim yl As Integer = 0
             y = ybase
             For g1 As Integer = 0 To bits.numbitgroups - 1
-                g.DrawString(bits.bitgroup(g1), nf, mbrush(g1 Mod 21), x, CInt(y), strFmtV)
+                g.DrawString(bits.bitgroup(g1), nf, mbrush(g1 Mod mbrush.Length), x, CInt(y), strFmtV)
                 For yl = yl To bits.bitgroupsep(g1) - 1
                     kstr = bits.bitName(yl)
                     ' A bit with no name is labelled by its number.
                     If kstr = "" Then kstr = yl.ToString
-                    g.DrawString(kstr, nf, mbrush(g1 Mod 21), x2, CInt(y), strFmtH) : y += ystep
+                    g.DrawString(kstr, nf, mbrush(g1 Mod mbrush.Length), x2, CInt(y), strFmtH) : y += ystep
                 Next
             Next
             strFmtV.Dispose() : strFmtH.Dispose()
@@ -647,7 +641,6 @@ found:
                     If c <> "x" Then drawb(g, c, Brushes.Black, x2, ybase + i * ystep)
                 Next
             End If
-            bits = Nothing
         Catch ex As Exception
             Throw New vpex("Legend LSA" + lch.bits.bitStr, ex, "int")
         End Try
@@ -681,7 +674,7 @@ found:
         compare = vali(v) : fromVar()
     End Function
     Function getSource(ByVal varp As Integer, md As Integer) As Object
-        If extd.mode = extD.modeE.dso And ext Then
+        If extd.mode = ExtData.modeE.dso And ext Then
             Return mygraph.modeRet(md, traceD.SourceENUM.clk)
         End If
         If varp = 0 Then
@@ -697,7 +690,7 @@ found:
         ext = False
         ' In DSO mode the clk source selects the external trigger input, and getSource reports it
         ' back as clk.
-        If extd.mode = extD.modeE.dso And v = traceD.SourceENUM.clk Then
+        If extd.mode = ExtData.modeE.dso And v = traceD.SourceENUM.clk Then
             v = traceD.SourceENUM.none
             ext = True
         End If
