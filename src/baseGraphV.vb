@@ -137,8 +137,8 @@ Public Class baseGraphV
             Else
                 'count traces to be displayed, ignoring ctl
                 For g = 0 To .numch - 1
-                    ' sg counts the traces that get a slot; acdcMode 2 channels are left out.
-                    If .ch(g).ext.acdcMode <> 2 Then sg += 1
+                    ' sg counts the traces that get a slot; channels with acdc=off are left out.
+                    If .ch(g).ext.acdcMode <> extch.couplinge.off Then sg += 1
                 Next
                 For Each gch As graphCh In mygraph.ch
                     With gch
@@ -154,7 +154,7 @@ Public Class baseGraphV
                             vscrscale(gc) = grid.Height / .cntPdiv / 10
                             vscroffset(gc) = grid.Bottom + miny * vscrscale(gc)
                         Else
-                            If .ext.acdcMode <> 2 Then
+                            If .ext.acdcMode <> extch.couplinge.off Then
                                 If .cntPdiv = 0 Then .cntPdiv = 10
                                 ' Unranged traces are pinned at even heights. With sg 2 and Height
                                 ' 300, they sit at grid.Y + 100 and grid.Y + 200.
@@ -192,7 +192,7 @@ Public Class baseGraphV
                             End If
                         End If
                     End With
-                    ' Every channel keeps its own slot, so a channel with acdcMode 2 leaves one
+                    ' Every channel keeps its own slot, so a channel with acdc=off leaves one
                     ' unused.
                     gc += 1
                 Next
@@ -411,7 +411,7 @@ Public Class baseGraphV
     ' Draw Y axis
     Sub drawChY(ByVal g As Drawing.Graphics, ByVal cn1 As Integer, Optional ByVal cn2 As Integer = -1)
         ' Draws channel cn1's horizontal gridlines with labels on the left, and optionally channel
-        ' cn2's labels on the right at the same lines. A channel with acdcMode 2 gets no labels.
+        ' cn2's labels on the right at the same lines. A channel with acdc=off gets no labels.
         ' If cn1 is such a channel and cn2 is not, cn2 takes the left axis.
         Dim label, label2 As String
         Dim stepsz, t, stepsz2, t2 As Double
@@ -437,11 +437,11 @@ Public Class baseGraphV
             h1 = fontp.Height * 2
             Dim b2 As Brush = Nothing
             ych = mygraph.ch(cn1)
-            halfgd = (ych.ext.acdcMode <> 2)
+            halfgd = (ych.ext.acdcMode <> extch.couplinge.off)
 
             If cn2 > -1 Then
                 ych2 = mygraph.ch(cn2)
-                If ych2.ext.acdcMode = 2 Then
+                If ych2.ext.acdcMode = extch.couplinge.off Then
                     ych2 = Nothing
                 Else
                     b2 = mbrush(cn2)

@@ -358,8 +358,8 @@ Partial Public Class graphV
         If initLoop() Then
             doStats()
             If grmode = graphe.autoscale Then
-                ' Autoscale is only retried after its delay, and never in mode 1.
-                If Date.Compare(nextAutoScale, Date.Now) < 0 AndAlso extd.mode <> 1 Then doPrettify()
+                ' Autoscale is only retried after its delay, and never in dso mode.
+                If Date.Compare(nextAutoScale, Date.Now) < 0 AndAlso extd.mode <> ExtData.modeE.dso Then doPrettify()
             End If
         End If
         If plots.Count > 0 Then
@@ -526,10 +526,10 @@ Partial Public Class graphV
         Dim ret As Integer
         Try
             ' The offset is packed in fixed point where 32768 is one full screen of 10 divisions;
-            ' an offset of 5 divisions gives 16384. In mode 1 the trigger's horizontal value goes
+            ' an offset of 5 divisions gives 16384. In dso mode the trigger's horizontal value goes
             ' in the upper 16 bits.
             Dim t As Integer = CInt(CDbl(gettimeoffset(varp, 2)) / timeDiv * 32768 / 10)
-            Dim x As Integer = If(extd.mode = 1, tr.horz, 0)
+            Dim x As Integer = If(extd.mode = ExtData.modeE.dso, tr.horz, 0)
             ret = (x << 16) + t
         Catch
             ret = 0
@@ -571,13 +571,13 @@ Partial Public Class graphV
 
     Public Property timeoff() As Double
         Get
-            ' In mode 1 the offset is stored relative to the time base, so it scales when timeDiv
+            ' In dso mode the offset is stored relative to the time base, so it scales when timeDiv
             ' changes. With timeDiv = 1ms, 2.5ms is stored as 8192.
-            Return If(extd.mode = 1, timeoffper * timeDiv / 32768 * 10, timeOff2)
+            Return If(extd.mode = ExtData.modeE.dso, timeoffper * timeDiv / 32768 * 10, timeOff2)
         End Get
         Set(ByVal v As Double)
-            If extd.mode = 1 Then
-                ' CInt rounds, so a value read back in mode 1 can differ slightly from what was
+            If extd.mode = ExtData.modeE.dso Then
+                ' CInt rounds, so a value read back in dso mode can differ slightly from what was
                 ' set.
                 timeoffper = CInt(v / timeDiv * 32768 / 10)
             Else
@@ -629,9 +629,9 @@ Partial Public Class graphV
             Catch ex As Exception
             End Try
             timeDivStr = extd.sciString(v, "{0:G3}{1}s", 3)
-            ' Assigning the offset again recomputes Coffset with the new sample timing. In mode 1
+            ' Assigning the offset again recomputes Coffset with the new sample timing. In dso mode
             ' the stored fraction already follows timeDiv.
-            If extd.mode <> 1 Then timeoffset = timeoff
+            If extd.mode <> ExtData.modeE.dso Then timeoffset = timeoff
             timefromleft = (tr.isactive() Or hasframe)
         End Set
     End Property
@@ -670,7 +670,7 @@ Partial Public Class graphV
             For Each g As graphCh In ch
                 ' Each trace that is not grounded takes two ranges of vertical space, so several
                 ' traces stack without overlapping.
-                If g.ext.acdcMode <> 2 Then numr += 2
+                If g.ext.acdcMode <> extch.couplinge.off Then numr += 2
             Next
             For Each gc As graphCh In ch
                 With gc
@@ -819,7 +819,7 @@ Partial Public Class graphV
                         ' meas has seven slots per trace, so only the first two traces get
                         ' readouts.
                         If gb <= 7 Then
-                            If .ext.acdcMode = 2 Then  'hide stats if grounded
+                            If .ext.acdcMode = extch.couplinge.off Then  'hide stats if grounded
                                 mygraph.meas(gb + 0) = ""
                                 mygraph.meas(gb + 1) = ""
                                 mygraph.meas(gb + 2) = ""
@@ -828,10 +828,10 @@ Partial Public Class graphV
                                 mygraph.meas(gb + 5) = ""
                                 mygraph.meas(gb + 6) = ""
                             Else
-                                ' In mode 1 a trace at its channel's vmin or vmax is flagged as
+                                ' In dso mode a trace at its channel's vmin or vmax is flagged as
                                 ' clipped. The channel named DAC is exempt, as are channels with
                                 ' no range.
-                                If extd.mode = 1 AndAlso .ext.name <> "DAC" AndAlso _
+                                If extd.mode = ExtData.modeE.dso AndAlso .ext.name <> "DAC" AndAlso _
                                         ((.max = .ext.vmax Or .min = .ext.vmin) AndAlso (.ext.vmin <> .ext.vmax)) Then clipped = 100
                                 mygraph.meas(gb + 0) = ext.tostrn(.max)
                                 mygraph.meas(gb + 1) = ext.tostrn(.min)
@@ -962,7 +962,7 @@ Partial Public Class graphV
         ' cpacketsperpixel and numScreens before the data is drawn.
         timescale = timescale
 
-        If extd.mode <> 1 AndAlso extd.singleshot Then Return True ' singleshot mode. 
+        If extd.mode <> ExtData.modeE.dso AndAlso extd.singleshot Then Return True ' singleshot mode. 
 
         If extd.ts Then
             Return timestamp()
@@ -1117,10 +1117,10 @@ Partial Public Class graphV
     Public Sub moveScroll(ByVal px As Integer)
         If px = 0 Then Exit Sub
 
-        ' Dragging right moves the offset earlier. In mode 1 it is kept between zero and one
+        ' Dragging right moves the offset earlier. In dso mode it is kept between zero and one
         ' screen.
         timeoffset -= (px * timePixel)
-        If extd.mode = 1 Then
+        If extd.mode = ExtData.modeE.dso Then
             If timeoffset < 0 Then timeoffset = 0
             If timeoffset > (timeDiv * 10) Then timeoffset = timeDiv * 10
         End If
@@ -1139,7 +1139,7 @@ Partial Public Class graphV
         ' dt is frame samples per point. vs must hold nn + 1 values.
         dt = CDbl(d.cfg.framesamples) / nn
         With ch
-            If .type = 2 Then  'Frame DAC capture
+            If .type = extch.typeE.frame Then  'Frame DAC capture
                 For i = 0 To nn
                     vs(i) = .div(extd.qsdata(Math.Floor(tf)))
                     tf += dt
@@ -1152,7 +1152,7 @@ Partial Public Class graphV
                     tf += dt
                 Next
                 Return extd.timeFrame * 2
-            ElseIf .type = 3 Then
+            ElseIf .type = extch.typeE.decode Then
                 zi = Math.Max(0, d.dat.nowcidx - nn * cpacketsperpixel)
                 For i = 0 To nn
                     li = myd.dat.vals(CInt(zi \ d.dat.cconv) * d.dat.intspacket + .decCh.boffset)
@@ -1161,7 +1161,7 @@ Partial Public Class graphV
                     If zi > d.dat.cpacketmax Then zi -= d.dat.cpacketmax
                 Next
                 Return nn * timePixel * 2
-            ElseIf .type = 0 Then
+            ElseIf .type = extch.typeE.data Then
                 zi = Math.Max(0, d.dat.nowcidx - nn * cpacketsperpixel)
                 For i = 0 To nn
                     vs(i) = .div(myd.dat.vals(CInt(zi \ d.dat.cconv) * d.dat.intspacket + .boffset))
@@ -1187,7 +1187,7 @@ Partial Public Class graphV
         Dim p1, p2 As Double
         Try
             With ch
-                If .ext.type = 2 Then  'Dac quick sample
+                If .ext.type = extch.typeE.frame Then  'Dac quick sample
                     For j = leftx To rightx
                         If fidx > d.cfg.framesamples Then Exit For
                         .forx(j) = .ext.div(extd.qsdata(Math.Floor(fidx)))
@@ -1205,9 +1205,9 @@ Partial Public Class graphV
                         .forx(j) = .ext.div(p1)
                         fidx += skip
                     Next
-                    ' In acdcMode 3 the value at the middle pixel is subtracted from the whole
+                    ' With acdc=first the value at the middle pixel is subtracted from the whole
                     ' trace.
-                    If .ext.acdcMode = 3 Then
+                    If .ext.acdcMode = extch.couplinge.first Then
                         xval = .forx((leftx + rightx) \ 2)
                         fidx = tval
                         For j = leftx To rightx
@@ -1234,7 +1234,7 @@ Partial Public Class graphV
         Try
             With ch
                 Select Case .ext.type
-                    Case 0, 2  ' uart
+                    Case extch.typeE.data, extch.typeE.frame  ' uart
                         If .ext.base = -2 Then
                             For x = leftx To rightx
                                 ' lidx is in sub-packet units: lidx \ cconv gives the packet,
@@ -1255,13 +1255,13 @@ Partial Public Class graphV
                             Next
                         End If
 
-                    Case 1	' display only.
+                    Case extch.typeE.control	' display only.
                         val = .ext.getdbl
                         For x = leftx To rightx
                             .forx(x) = val
                         Next
 
-                    Case 3  ' bits.
+                    Case extch.typeE.decode  ' bits.
                         For x = leftx To rightx
                             ll = myd.dat.vals(CInt(lidx \ d.dat.cconv) * d.dat.intspacket + .ext.decCh.boffset)
                             .forx(x) = .ext.div(.ext.decode(CInt(ll)))

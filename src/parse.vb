@@ -107,7 +107,7 @@ Public Class vpcfgC
                         c.parse(value(i))
                         c.boffset = i
                         c.addr = c.maddr
-                        c.type = 0
+                        c.type = extch.typeE.data
                         If c.base = 0 Then c.base = 10
                         .ch.Add(c)
                     Next
@@ -183,12 +183,12 @@ Public Class vpcfgC
                             c.boffset = varlen \ 4 + .array(c.arrayC).boffset
                             c.addr = .array(c.arrayC).propPtr
                             c.blength = .array(c.arrayC).len
-                            c.type = 0
+                            c.type = extch.typeE.data
                             ' set beginning of array to base 16 (for IO)
                             ' if io hasn't been defined.
                             If (.array(c.arrayC).type = 2) Then
                                 c.base = 16
-                                c.type = 2
+                                c.type = extch.typeE.frame
                                 c.isframe = True
                             End If
 
@@ -214,8 +214,8 @@ Public Class vpcfgC
                         End If
 
                         ' Channels past t that are not arrays are marked as type 1.
-                        If i > t And c.type = 0 Then
-                            c.type = 1
+                        If i > t And c.type = extch.typeE.data Then
+                            c.type = extch.typeE.control
                         End If
                     Catch el As vpcfgex
                         Throw

@@ -740,9 +740,9 @@ Partial Public Class wc
         If varp = -1 Then
             Return True
         End If
-        ' In mode 1 the main form must accept the value first. If it refuses, nothing goes to the
+        ' In dso mode the main form must accept the value first. If it refuses, nothing goes to the
         ' channel.
-        If extd.mode = 1 Then
+        If extd.mode = ExtData.modeE.dso Then
             If Not extd.mainform.setv(varp, extd.str2val(s)) Then
                 Return False
             End If
@@ -1016,12 +1016,12 @@ Partial Public Class wc
         If graphVar > -1 AndAlso Not mygraph Is Nothing AndAlso graphVar < mygraph.numch AndAlso labelmode > 0 Then
             If boundvar AndAlso labelmode = lmode.unitscale Then
                 Dim ch As extch = mygraph.ch(graphVar).ext
-                ' With sc 0 the labels keep their values. Otherwise, outside mode 1, sc is divided
+                ' With sc 0 the labels keep their values. Otherwise, outside dso mode, sc is divided
                 ' by the middle label's value so that label shows sc. Example: labels "0,5,10"
                 ' with sc 20 give sc 4 and labv 0, 20, 40.
                 If sc = 0 Then
                     sc = 1
-                ElseIf extd.mode <> 1 Then
+                ElseIf extd.mode <> ExtData.modeE.dso Then
                     sc = sc / extd.unsci(t(nlabels \ 2))
                 End If
                 For i = 0 To nlabels
