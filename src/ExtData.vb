@@ -229,113 +229,85 @@ Public MustInherit Class ExtData
     Public MustOverride Function getcom(ByVal d As compilerC) As ComlinkC
 
     Public Shared Function gettemp(ByVal e As String) As String
-        Dim num As Integer
-        Dim str As String = ""
-        num = 0
+        Dim fn As String
         Do
-            num = (New Random()).Next()
             ' The file is only checked for, not created, so the name is not reserved until the
             ' caller writes it.
-            str = pcmb(Path.GetTempPath(), "t" & CStr(num) & e)
-        Loop While File.Exists(str)
-        Return str
+            fn = pcmb(Path.GetTempPath(), "t" & (New Random()).Next() & e)
+        Loop While File.Exists(fn)
+        Return fn
     End Function
 
     Public Sub saveimgtoclip(ByVal bmp As Image)
-        Dim memoryStream As MemoryStream = New MemoryStream()
-        Dim memoryStream1 As MemoryStream = New MemoryStream()
-        bmp.Save(memoryStream, System.Drawing.Imaging.ImageFormat.Bmp)
+        Dim bmpStream As New MemoryStream()
+        Dim dib As New MemoryStream()
+        bmp.Save(bmpStream, System.Drawing.Imaging.ImageFormat.Bmp)
         ' A saved BMP begins with a 14-byte file header, and the DIB clipboard format is the
         ' bitmap without it. GetBuffer can be longer than the data, so the copy is limited by
         ' Length.
-        Dim buffer() As Byte = memoryStream.GetBuffer()
-        memoryStream1.Write(buffer, 14, CInt(memoryStream.Length - CLng(14)))
-        memoryStream.Position = CLng(0)
-        Dim dataObject As DataObject = New DataObject()
+        dib.Write(bmpStream.GetBuffer(), 14, CInt(bmpStream.Length - 14))
+        bmpStream.Position = 0
+        Dim dataObject As New DataObject()
         dataObject.SetData(DataFormats.Bitmap, bmp)
-        dataObject.SetData(DataFormats.Dib, memoryStream1)
+        dataObject.SetData(DataFormats.Dib, dib)
         ' False means the data is not kept on the clipboard after the application exits.
         Clipboard.SetDataObject(dataObject, False)
     End Sub
 
     Public Function HttpUploadFile(ByVal url As String, ByVal nvc As System.Collections.Specialized.NameValueCollection, ByVal fnvc As List(Of fileitem)) As String
-        Dim num As Integer
-        Dim str As String = "---------------------------"
-        Dim now As DateTime = DateTime.Now
-        Dim ticks As Long = now.Ticks
         ' The boundary is dashes followed by the current tick count in hex, so it changes on
         ' every call.
-        Dim str1 As String = str & ticks.ToString("x")
-        Dim aSCII As Encoding = Encoding.ASCII
+        Dim boundary As String = "---------------------------" & DateTime.Now.Ticks.ToString("x")
         ' This is the delimiter "CRLF--boundary CRLF". It is written before every form field,
         ' after the last field, and after every file.
-        Dim strArrays() As String = New String() {CStr(vbCr), CStr(vblf), "--", str1, CStr(vbCr), CStr(vblf)}
-        Dim bytes() As Byte = aSCII.GetBytes(String.Concat(strArrays))
+        Dim delimiter() As Byte = Encoding.ASCII.GetBytes(vbCrLF & "--" & boundary & vbCrLF)
         Dim request As HttpWebRequest = DirectCast(WebRequest.Create(url), HttpWebRequest)
         ' Setting Proxy to Nothing sends the request directly and bypasses the system proxy.
         request.Proxy = Nothing
-        request.ContentType = "multipart/form-data; boundary=" & str1
+        request.ContentType = "multipart/form-data; boundary=" & boundary
         request.Method = "POST"
         request.KeepAlive = True
         request.Credentials = CredentialCache.DefaultCredentials
         Dim requestStream As Stream = request.GetRequestStream()
-        strArrays = New String() {"Content-Disposition: form-data; name=""{0}""", CStr(vbCr), CStr(vblf), CStr(vbCr), CStr(vblf), "{1}"}
-        Dim str2 As String = String.Concat(strArrays)
+        Dim fieldTemplate As String = "Content-Disposition: form-data; name=""{0}""" & vbCrLF & vbCrLF & "{1}"
         ' Each form value is encoded as UTF-8, while the delimiters are ASCII.
-        For Each current As String In nvc.Keys
-            requestStream.Write(bytes, 0, bytes.Length)
-            Dim str3 As String = String.Format(str2, current, nvc(current))
-            Dim bytes1() As Byte = Encoding.UTF8.GetBytes(str3)
-            requestStream.Write(bytes1, 0, bytes1.Length)
+        For Each key As String In nvc.Keys
+            requestStream.Write(delimiter, 0, delimiter.Length)
+            Dim field() As Byte = Encoding.UTF8.GetBytes(String.Format(fieldTemplate, key, nvc(key)))
+            requestStream.Write(field, 0, field.Length)
         Next
-        requestStream.Write(bytes, 0, bytes.Length)
+        requestStream.Write(delimiter, 0, delimiter.Length)
         ' Every file goes under the same field name "ufile[]" with content type "text/text",
         ' whatever its real format.
-        Dim str4 As String = "ufile[]"
-        Dim str5 As String = "text/text"
-        For Each current1 As fileitem In fnvc
+        Dim headerTemplate As String = "Content-Disposition: form-data; name=""{0}""; filename=""{1}""" & vbCrLF & "Content-Type: {2}" & vbCrLF & vbCrLF
+        For Each item As fileitem In fnvc
             ' Items with no name are skipped. The image constructor of fileitem leaves name as
             ' Nothing when it is given no image.
-            If current1.name IsNot Nothing Then
-                strArrays = New String() {"Content-Disposition: form-data; name=""{0}""; filename=""{1}""", CStr(vbCr), CStr(vblf), "Content-Type: {2}", CStr(vbCr), CStr(vblf), CStr(vbCr), CStr(vblf)}
-                Dim str6 As String = String.Concat(strArrays)
-                Dim str7 As String = String.Format(str6, str4, current1.name, str5)
-                Dim bytes2() As Byte = Encoding.UTF8.GetBytes(str7)
-                requestStream.Write(bytes2, 0, bytes2.Length)
+            If item.name IsNot Nothing Then
+                Dim header() As Byte = Encoding.UTF8.GetBytes(String.Format(headerTemplate, "ufile[]", item.name, "text/text"))
+                requestStream.Write(header, 0, header.Length)
                 ' An empty file leaves data as Nothing and sends an empty part.
-                If current1.data IsNot Nothing Then requestStream.Write(current1.data, 0, current1.data.Length)
-                requestStream.Write(bytes, 0, bytes.Length)
-                num += 1
+                If item.data IsNot Nothing Then requestStream.Write(item.data, 0, item.data.Length)
+                requestStream.Write(delimiter, 0, delimiter.Length)
             End If
         Next
-        Dim aSCII1 As Encoding = Encoding.ASCII
         ' The closing delimiter ends with an extra "--" to mark the end of the multipart body.
-        strArrays = New String() {CStr(vbCr), CStr(vblf), "--", str1, "--", CStr(vbCr), CStr(vblf)}
-        Dim bytes3() As Byte = aSCII1.GetBytes(String.Concat(strArrays))
-        requestStream.Write(bytes3, 0, bytes3.Length)
+        Dim trailer() As Byte = Encoding.ASCII.GetBytes(vbCrLF & "--" & boundary & "--" & vbCrLF)
+        requestStream.Write(trailer, 0, trailer.Length)
         requestStream.Close()
         Dim response As WebResponse = Nothing
-        Dim stream As Stream
-        Dim streamReader As StreamReader
-        Dim end2 As String
         ' Returns the response body. If getting or reading the response throws, the error is
         ' swallowed and the function returns Nothing. Errors while writing the request still
         ' propagate.
         Try
             response = request.GetResponse()
-            stream = response.GetResponseStream()
-            streamReader = New StreamReader(stream)
-            end2 = streamReader.ReadToEnd()
-            streamReader.Close()
+            Dim reader As New StreamReader(response.GetResponseStream())
+            Dim body As String = reader.ReadToEnd()
+            reader.Close()
             response.Close()
-            Return end2
+            Return body
         Catch ex As Exception
-            If response IsNot Nothing Then
-                response.Close()
-                response = Nothing
-            End If
-        Finally
-            request = Nothing
+            If response IsNot Nothing Then response.Close()
         End Try
         Return Nothing
     End Function
@@ -343,15 +315,14 @@ Public MustInherit Class ExtData
     Public Sub pasteimg(ByVal img As Image)
         ' The SetDataObject call below replaces this image with a Bitmap plus DIB pair.
         Clipboard.SetImage(img)
-        Dim memoryStream As MemoryStream = New MemoryStream()
-        Dim memoryStream1 As MemoryStream = New MemoryStream()
-        img.Save(memoryStream, System.Drawing.Imaging.ImageFormat.Bmp)
-        Dim buffer() As Byte = memoryStream.GetBuffer()
-        memoryStream1.Write(buffer, 14, CInt(memoryStream.Length - CLng(14)))
-        memoryStream.Position = CLng(0)
-        Dim dataObject As DataObject = New DataObject()
+        Dim bmpStream As New MemoryStream()
+        Dim dib As New MemoryStream()
+        img.Save(bmpStream, System.Drawing.Imaging.ImageFormat.Bmp)
+        dib.Write(bmpStream.GetBuffer(), 14, CInt(bmpStream.Length - 14))
+        bmpStream.Position = 0
+        Dim dataObject As New DataObject()
         dataObject.SetData(DataFormats.Bitmap, img)
-        dataObject.SetData(DataFormats.Dib, memoryStream1)
+        dataObject.SetData(DataFormats.Dib, dib)
         ' Retries up to 3 times, 50 ms apart, in case another process holds the clipboard.
         Clipboard.SetDataObject(dataObject, False, 3, 50)
     End Sub
@@ -364,8 +335,7 @@ Public MustInherit Class ExtData
             directoryName = Path.GetDirectoryName(f)
         Catch ex As Exception
             Try
-                Dim num As Integer = f.LastIndexOf(Path.DirectorySeparatorChar)
-                directoryName = f.Substring(0, num)
+                directoryName = f.Substring(0, f.LastIndexOf(Path.DirectorySeparatorChar))
             Catch ex2 As Exception
                 directoryName = f
             End Try
@@ -378,16 +348,15 @@ Public MustInherit Class ExtData
     ''' The switch goes through the shared extd instance, not Me.
     ''' </summary>
     Public Sub setdevice(ByVal ext As String)
-        Dim str As String = ext
-        If str = ".12b" OrElse str = ".side" OrElse str = ".cpp" OrElse str = ".c" OrElse str = ".h" OrElse str = ".spin" Then
+        If ext = ".12b" OrElse ext = ".side" OrElse ext = ".cpp" OrElse ext = ".c" OrElse ext = ".h" OrElse ext = ".spin" Then
             extd.switchdevice("Propeller", "Default")
             Return
         End If
-        If str = ".bs2" Then
+        If ext = ".bs2" Then
             extd.switchdevice("BS2", "Default")
             Return
         End If
-        If str = ".pbas" Then
+        If ext = ".pbas" Then
             extd.switchdevice("PropBasic", "Default")
         End If
     End Sub
@@ -396,7 +365,6 @@ Public MustInherit Class ExtData
     End Sub
 
     Public Function get4bit(ByVal i As Integer, ByVal ia() As Integer) As Byte
-        Dim a As Byte
         Select Case i Mod 2
             Case 0
                 ' Nibble i is in byte i \ 2, with the even index in the low half. For example,
@@ -405,12 +373,11 @@ Public MustInherit Class ExtData
             Case 1
                 Return getbyte(i \ 2, ia) >> 4
             Case Else
-                Return a
+                Return 0
         End Select
     End Function
 
     Public Function getbyte(ByVal i As Integer, ByVal ia() As Integer) As Byte
-        Dim a As Byte
         ' Bytes are little-endian within each Integer. For example, i = 6 reads bits 16 to 23
         ' of ia(1). A negative i gives a negative Mod and returns 0.
         Select Case i Mod 4
@@ -423,24 +390,20 @@ Public MustInherit Class ExtData
             Case 3
                 Return CByte((ia(i \ 4) >> 24) And 255)
             Case Else
-                Return a
+                Return 0
         End Select
     End Function
 
     Public Function MeasureString(ByVal s As String, ByVal f As Font) As Size
-        Dim a As SizeF = gfxnull.MeasureString(s, f)
+        Dim sz As SizeF = gfxnull.MeasureString(s, f)
         ' CInt rounds to the nearest integer rather than truncating.
-        Dim b As Size = New Size(CInt(a.Width), CInt(a.Height))
-        Return b
+        Return New Size(CInt(sz.Width), CInt(sz.Height))
     End Function
 
     Public Function MeasureStringspace(ByVal s As String, ByVal f As Font) As Size
-        Dim a As SizeF
-        Dim b As Point = New Point(0, 0)
         ' Without MeasureTrailingSpaces, trailing spaces would not count toward the width.
-        a = gfxnull.MeasureString(s, f, b, New StringFormat(StringFormatFlags.MeasureTrailingSpaces))
-        Dim c As Size = New Size(CInt(a.Width), CInt(a.Height))
-        Return c
+        Dim sz As SizeF = gfxnull.MeasureString(s, f, New Point(0, 0), New StringFormat(StringFormatFlags.MeasureTrailingSpaces))
+        Return New Size(CInt(sz.Width), CInt(sz.Height))
     End Function
 
     ''' <summary>
@@ -473,19 +436,19 @@ Public MustInherit Class ExtData
     End Sub
 
     Public Function getterminal(ByRef tidx As Integer) As String
-        Dim a As New ASCIIEncoding()
-        Dim b As String
+        Dim ascii As New ASCIIEncoding()
+        Dim text As String
         ' tidx is the caller's own read position in the ring buffer, and it is advanced to the
         ' writer's index. The else branch joins the tail up to 5000 with the head up to
         ' termIdx. ASCII decoding turns bytes above 127 into "?".
         If extd.termIdx >= tidx Then
-            b = a.GetString(extd.terminalIn, tidx, extd.termIdx - tidx)
+            text = ascii.GetString(extd.terminalIn, tidx, extd.termIdx - tidx)
         Else
             ' The buffer wraps at 5000, even though terminalIn has 5001 bytes.
-            b = a.GetString(extd.terminalIn, tidx, 5000 - tidx) & a.GetString(extd.terminalIn, 0, extd.termIdx)
+            text = ascii.GetString(extd.terminalIn, tidx, 5000 - tidx) & ascii.GetString(extd.terminalIn, 0, extd.termIdx)
         End If
         tidx = extd.termIdx
-        Return b
+        Return text
     End Function
 
     Public Function matchesl(ByVal f As List(Of String), ByVal b As String) As Boolean
@@ -527,9 +490,9 @@ Public MustInherit Class ExtData
     End Function
 
     Public Sub addparallaxhelp(ByVal m As ToolStripMenuItem)
-        Dim flag As Boolean
-        Dim num As Integer
-        Dim toolStripMenuItem As ToolStripMenuItem
+        Dim added As Boolean
+        Dim pos As Integer
+        Dim item As ToolStripMenuItem
         If Not Directory.Exists(extd.parallaxDir) Then
             Return
         End If
@@ -537,17 +500,16 @@ Public MustInherit Class ExtData
         ' least two. Each insert uses the same index, so later PDFs appear above earlier ones
         ' and the separator ends up above the whole group.
         Dim drop As ToolStripItemCollection = m.DropDownItems
-        num = drop.Count - 2
-        If num >= 0 Then
-            Dim directoryInfo As DirectoryInfo = New DirectoryInfo(extd.parallaxDir)
-            For Each fileInfo As FileInfo In directoryInfo.GetFiles("*.pdf")
-                toolStripMenuItem = New ToolStripMenuItem(Path.GetFileNameWithoutExtension(fileInfo.Name), Nothing, AddressOf dop)
-                toolStripMenuItem.Tag = fileInfo.FullName
-                m.DropDownItems.Insert(num, toolStripMenuItem)
-                flag = True
+        pos = drop.Count - 2
+        If pos >= 0 Then
+            For Each fileInfo As FileInfo In New DirectoryInfo(extd.parallaxDir).GetFiles("*.pdf")
+                item = New ToolStripMenuItem(Path.GetFileNameWithoutExtension(fileInfo.Name), Nothing, AddressOf dop)
+                item.Tag = fileInfo.FullName
+                drop.Insert(pos, item)
+                added = True
             Next
-            If flag Then
-                drop.Insert(num, New ToolStripSeparator())
+            If added Then
+                drop.Insert(pos, New ToolStripSeparator())
             End If
         End If
     End Sub
@@ -557,9 +519,9 @@ Public MustInherit Class ExtData
     End Sub
 
     Public Sub domenui(ByVal m As ToolStripMenuItem, ByVal f As Font)
-        Dim num As Integer
-        Dim str As String
-        Dim str1 As String
+        Dim shortcut As Integer
+        Dim shown As String
+        Dim display As String
         Try
             ' Submenus are adapted before their parent. Separators are skipped. Any other
             ' non-menu item makes the cast throw, and the empty Catch below then ends the walk
@@ -569,48 +531,48 @@ Public MustInherit Class ExtData
                     domenui(DirectCast(current, ToolStripMenuItem), f)
                 End If
             Next
-            num = CInt(m.ShortcutKeys)
-            str1 = m.ShortcutKeyDisplayString
+            shortcut = m.ShortcutKeys
+            display = m.ShortcutKeyDisplayString
             If extd.mac Then
                 m.Font = f
             End If
-            If str1 > "" Then
+            If display > "" Then
                 If Not extd.mac Then
                     ' On Mac the display letter becomes the key code plus 262144, which is
                     ' Keys.Alt, so Command shortcuts are routed as Alt plus that character.
                     m.ShortcutKeyDisplayString = ""
                 Else
-                    m.ShortcutKeyDisplayString = "⌘" & str1
-                    m.ShortcutKeys = CType(CInt(asc(str1(0)) + 262144.0), Keys)
+                    m.ShortcutKeyDisplayString = "⌘" & display
+                    m.ShortcutKeys = CType(asc(display(0)) + Keys.Alt, Keys)
                 End If
-            ElseIf num = 46 And extd.mac Then
+            ElseIf shortcut = Keys.Delete And extd.mac Then
                 m.ShortcutKeys = Keys.None
                 m.ShortcutKeyDisplayString = ""
-            ElseIf num > 47 And extd.mac Then
+            ElseIf shortcut > 47 And extd.mac Then
                 ' The low 16 bits hold the key code and the high bits hold the Shift (65536),
                 ' Control (131072) and Alt (262144) modifier flags.
-                Dim num2 As Integer = num And 65535
-                If num2 > 97 Then
+                Dim keyCode As Integer = shortcut And Keys.KeyCode
+                If keyCode > 97 Then
                     ' Codes above 97 are taken as function keys and turned into digits. For
                     ' example, F1 (112) becomes 112 - 111 + 48 = 49, the digit "1", shown as
                     ' "⌘1" and bound to Alt+1.
-                    num2 = (num2 - 111) + 48
-                    str = "⌘" & ChrW(num2)
-                    m.ShortcutKeys = CType(num2 + 262144, Keys)
+                    keyCode = (keyCode - 111) + 48
+                    shown = "⌘" & ChrW(keyCode)
+                    m.ShortcutKeys = CType(keyCode + Keys.Alt, Keys)
                 Else
-                    str = ChrW(num2)
-                    If (num And 65536) > 0 Then
-                        str = "o" & str
+                    shown = ChrW(keyCode)
+                    If (shortcut And Keys.Shift) > 0 Then
+                        shown = "o" & shown
                     End If
-                    If (num And 131072) > 0 Then
-                        str = "⌘" & str
+                    If (shortcut And Keys.Control) > 0 Then
+                        shown = "⌘" & shown
                         ' Adding 131072 to a value that already has the Control bit carries it
                         ' into the Alt bit. For example, Ctrl+S 0x20053 becomes 0x40053, which
                         ' is Alt+S.
-                        m.ShortcutKeys = CType(num + 131072, Keys)
+                        m.ShortcutKeys = CType(shortcut + Keys.Control, Keys)
                     End If
                 End If
-                m.ShortcutKeyDisplayString = str
+                m.ShortcutKeyDisplayString = shown
             End If
         Catch ex As Exception
         End Try
@@ -628,19 +590,15 @@ Public MustInherit Class ExtData
     Public Function GetRelativePath(ByVal fromPath As String, ByVal toPath As String) As String
         Dim found As Boolean
         ' Path.Combine ignores the current directory when the second path is already absolute.
-        Dim fullPath As String = Path.Combine(Environment.CurrentDirectory, fromPath)
-        Dim str As String = Path.Combine(Environment.CurrentDirectory, toPath)
-        Dim list As List(Of String) = New List(Of String)()
-        Dim strs As List(Of String) = New List(Of String)()
-        list.AddRange(fullPath.Split(New Char() {Path.DirectorySeparatorChar}))
-        strs.AddRange(str.Split(New Char() {Path.DirectorySeparatorChar}))
+        Dim fromParts As New List(Of String)(Path.Combine(Environment.CurrentDirectory, fromPath).Split(Path.DirectorySeparatorChar))
+        Dim toParts As New List(Of String)(Path.Combine(Environment.CurrentDirectory, toPath).Split(Path.DirectorySeparatorChar))
 
         ' Leading segments common to both paths are removed, compared case-insensitively.
         ' fromPath is treated as a directory. For example, from C:\a\b to C:\a\c\d.txt gives
         ' ..\c\d.txt.
-        While list.Count > 0 AndAlso (strs.Count > 0 AndAlso StringComparer.OrdinalIgnoreCase.Compare(list(0), strs(0)) = 0)
-            list.RemoveAt(0)
-            strs.RemoveAt(0)
+        While fromParts.Count > 0 AndAlso (toParts.Count > 0 AndAlso StringComparer.OrdinalIgnoreCase.Compare(fromParts(0), toParts(0)) = 0)
+            fromParts.RemoveAt(0)
+            toParts.RemoveAt(0)
             found = True
         End While
         ' If there is no common leading segment, for example on different drives, toPath is
@@ -648,21 +606,21 @@ Public MustInherit Class ExtData
         If Not found Then
             Return toPath
         End If
-        Dim stringBuilder As StringBuilder = New StringBuilder()
+        Dim rel As New StringBuilder()
 
-        For num As Integer = 0 To list.Count - 1
-            If stringBuilder.Length > 0 Then
-                stringBuilder.Append(Path.DirectorySeparatorChar)
+        For i As Integer = 0 To fromParts.Count - 1
+            If rel.Length > 0 Then
+                rel.Append(Path.DirectorySeparatorChar)
             End If
-            stringBuilder.Append("..")
+            rel.Append("..")
         Next
-        For Each current As String In strs
-            If stringBuilder.Length > 0 Then
-                stringBuilder.Append(Path.DirectorySeparatorChar)
+        For Each part As String In toParts
+            If rel.Length > 0 Then
+                rel.Append(Path.DirectorySeparatorChar)
             End If
-            stringBuilder.Append(current)
+            rel.Append(part)
         Next
-        Return stringBuilder.ToString()
+        Return rel.ToString()
     End Function
 
     Public Sub showfile(ByVal s As String)
@@ -703,8 +661,7 @@ Public MustInherit Class ExtData
 
     Public Function makeXPath(ByVal doc As XmlDocument, ByVal parent As XmlNode, ByVal xpath As String) As XmlElement
         Dim node As XmlNode
-        Dim strs() As String = xpath.Trim(New Char() {"/"c}).Split(New Char() {"/"c})
-        Dim item As String = strs(0)
+        Dim item As String = xpath.Trim("/"c).Split("/"c)(0)
         ' With an empty path the current node is returned. It must be an XmlElement, or
         ' DirectCast throws.
         If String.IsNullOrEmpty(item) Then
@@ -744,22 +701,22 @@ Public MustInherit Class ExtData
     ''' directory.
     ''' </summary>
     Public Function makeUFile(ByVal ext As String) As String
-        Dim str As String
+        Dim fn As String
 
         Do
-            str = pcmb(Path.GetTempPath(), Guid.NewGuid().ToString() & ext)
-        Loop While File.Exists(str)
-        Return str
+            fn = pcmb(Path.GetTempPath(), Guid.NewGuid().ToString() & ext)
+        Loop While File.Exists(fn)
+        Return fn
     End Function
 
     Public Function makeUTempDir() As String
-        Dim str As String
+        Dim tempDir As String
 
         Do
-            str = pcmb(Path.GetTempPath(), Guid.NewGuid().ToString())
-        Loop While Directory.Exists(str)
-        Directory.CreateDirectory(str)
-        Return str
+            tempDir = pcmb(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Loop While Directory.Exists(tempDir)
+        Directory.CreateDirectory(tempDir)
+        Return tempDir
     End Function
 
     Public Function stripExtension(ByVal ff As String) As String
@@ -785,18 +742,17 @@ Public MustInherit Class ExtData
             If b Is Nothing Then
                 Return
             End If
-            Dim memoryStream As MemoryStream = New MemoryStream()
-            b.Save(memoryStream, System.Drawing.Imaging.ImageFormat.Png)
-            data = memoryStream.ToArray()
+            Dim png As New MemoryStream()
+            b.Save(png, System.Drawing.Imaging.ImageFormat.Png)
+            data = png.ToArray()
             b.Dispose()
             name = n
-            memoryStream.Close()
+            png.Close()
         End Sub
 
         Public Sub New(ByVal n As String, ByVal v As String)
             Dim length As Integer
-            Dim fileInfo As FileInfo = New FileInfo(v)
-            Using fileStream As FileStream = fileInfo.OpenRead()
+            Using fileStream As FileStream = New FileInfo(v).OpenRead()
                 length = CInt(fileStream.Length)
                 ' An empty file leaves data as Nothing.
                 If length > 0 Then
@@ -890,7 +846,6 @@ Public MustInherit Class ExtData
         End Function
 
         Public Function getb(ByVal i As Integer) As Integer
-            Dim a As Integer
             Select Case i Mod 4
                 Case 3
                     Return (data(i \ 4) >> 24) And 255
@@ -901,7 +856,7 @@ Public MustInherit Class ExtData
                 Case 0
                     Return data(i \ 4) And 255
                 Case Else
-                    Return a
+                    Return 0
             End Select
         End Function
     End Class
