@@ -8,17 +8,17 @@ Public Class ErrMsg
 
             Dim data() As Byte
 
-            Dim dont As New WebClient
-            dont.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Dim client As New WebClient
+            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
             Dim v As String = title.Text
             comment = commentT.Text
-            Dim s2 As String = "env_report=REMOTE_ADDR&recipient=" & "bugreports" & "@" & "widgetteam.example"
+            Dim fields As String = "env_report=REMOTE_ADDR&recipient=" & "bugreports" & "@" & "widgetteam.example"
             ' Each value is URL-encoded so that any & or = in the error text cannot split or add
             ' form fields.
-            data = System.Text.ASCIIEncoding.ASCII.GetBytes(s2 & "&bug=" & UrlEncode(v) & "&trace=" & UrlEncode(other) & "&comment=" & UrlEncode(comment))
+            data = System.Text.ASCIIEncoding.ASCII.GetBytes(fields & "&bug=" & UrlEncode(v) & "&trace=" & UrlEncode(other) & "&comment=" & UrlEncode(comment))
             ' The post blocks until the server answers. If it throws, the form is not closed and
             ' hclose is not raised.
-            Dim bytes As Byte() = dont.UploadData(reporturl, "POST", data)
+            client.UploadData(reporturl, "POST", data)
         End If
 
         MyBase.Close()
@@ -33,13 +33,12 @@ Public Class ErrMsg
     Public other As String
     Public comment As String
     Public Sub load() Implements hform.load
-        Dim v As String
-        v = My.Application.Info.ProductName
+        Dim product As String = My.Application.Info.ProductName
 
         labelDescription.Text = "We have created an error report that you can send us. We will treat this report as confidential and anonymous."
 
-        labelTitle.Text = v & " encountered a problem"
-        labelCaption.Text = "Help Improve " & v
+        labelTitle.Text = product & " encountered a problem"
+        labelCaption.Text = "Help Improve " & product
         comment = ""
     End Sub
 

@@ -11,12 +11,12 @@ Public Class MessageBox2
     ''' showdialog2 returns.
     ''' </summary>
     Shared Sub Show(ByVal s As String)
-        Using MessageBox As New MessageBox2()
-            MessageBox.Text = ""
-            MessageBox.Label1.Text = s
-            MessageBox.Yes_Button.Visible = False
-            MessageBox.CanButton.Visible = False
-            extd.mainform.showdialog2(MessageBox)
+        Using box As New MessageBox2()
+            box.Text = ""
+            box.Label1.Text = s
+            box.Yes_Button.Visible = False
+            box.CanButton.Visible = False
+            extd.mainform.showdialog2(box)
         End Using
     End Sub
     ''' <summary>
@@ -26,25 +26,25 @@ Public Class MessageBox2
     Public ff As finishD
     Shared Sub Show(ByVal s As String, ByVal t As String, ByVal m As MessageBoxButtons, ByVal f As finishD)
         
-        Using MessageBox As New MessageBox2()
-            MessageBox.ff = f
-            MessageBox.Text = t
-            MessageBox.Label1.Text = s
-            MessageBox.DialogResult = System.Windows.Forms.DialogResult.None
+        Using box As New MessageBox2()
+            box.ff = f
+            box.Text = t
+            box.Label1.Text = s
+            box.DialogResult = System.Windows.Forms.DialogResult.None
             ' YesNo shows Yes and No, YesNoCancel shows all three, and OKCancel shows OK and
             ' Cancel. Any other value leaves all three buttons visible.
             If m = Windows.Forms.MessageBoxButtons.YesNo Then
-                MessageBox.okno = DialogResult.No
-                MessageBox.OK_Button.Text = "No"
-                MessageBox.CanButton.Visible = False
+                box.okno = DialogResult.No
+                box.OK_Button.Text = "No"
+                box.CanButton.Visible = False
             ElseIf m = Windows.Forms.MessageBoxButtons.YesNoCancel Then
-                MessageBox.okno = DialogResult.No
-                MessageBox.OK_Button.Text = "No"
+                box.okno = DialogResult.No
+                box.OK_Button.Text = "No"
             ElseIf m = Windows.Forms.MessageBoxButtons.OKCancel Then
-                MessageBox.Yes_Button.Visible = False
+                box.Yes_Button.Visible = False
             End If
             
-            extd.mainform.showdialog2(MessageBox)
+            extd.mainform.showdialog2(box)
         End Using
     End Sub
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click

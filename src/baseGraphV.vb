@@ -81,14 +81,12 @@ Public Class baseGraphV
     Public Overridable Sub drawGraph(ByVal gfx As Graphics)
     End Sub
     Overrides Sub _PaintImgF(ByVal g As Graphics)
-        Dim rect As RectangleF = g.ClipBounds
         drawGraph(g)
         If Object.ReferenceEquals(mygraph.plots(0), Me) Then
             drawCursors(g)
         End If
     End Sub
     Overrides Sub _Paint(ByVal g As Graphics)
-        Dim rect As RectangleF = g.ClipBounds
         ' updatescr uses the grid left by the previous _doGrid or _updateRect. _doGrid then
         ' recomputes the grid before the axes are drawn.
         Me.updatescr()
@@ -245,14 +243,13 @@ Public Class baseGraphV
         End With
     End Sub
     Sub changeTraceOffset(ByRef c As Integer, ByVal dPix As Double)
-        Dim ex As Exception
         Try
             mygraph.grmode = graphV.graphe.manual
             With mygraph.ch(c)
                 ' Positive dPix raises cntmid.
                 .cntmid += dPix / vscrscale(c)
             End With
-        Catch ex
+        Catch ex As Exception
             Throw New wdgtex("Change Offset", Me, ex)
         End Try
     End Sub
@@ -573,7 +570,6 @@ Public Class baseGraphV
             t += stepsz
             pix += xpixstep
         Next
-        cch = Nothing
     End Sub
 
     'draw series in semi log or linear mode - return output range
@@ -871,27 +867,27 @@ Public Class baseGraphV
         End Select
     End Function
     Sub drawCursors(ByVal gfx As Graphics)
-        Dim cx, cy As Integer
-        Dim cury As Pen
+        Dim x, y As Integer
+        Dim pen As Pen
         With mygraph
-            cury = New Pen(.curscol(0), 2)
-            cury.DashStyle = DashStyle.Dot
+            pen = New Pen(.curscol(0), 2)
+            pen.DashStyle = DashStyle.Dot
 
             If .curshow(0) Then
-                cx = cxi(.curx(0))
-                gfx.DrawLine(cury, cx, grid.Top, cx, grid.Bottom)
-                cury.Color = .curscol(1)
-                cx = cxi(.curx(1))
-                gfx.DrawLine(cury, cx, grid.Top, cx, grid.Bottom)
+                x = cxi(.curx(0))
+                gfx.DrawLine(pen, x, grid.Top, x, grid.Bottom)
+                pen.Color = .curscol(1)
+                x = cxi(.curx(1))
+                gfx.DrawLine(pen, x, grid.Top, x, grid.Bottom)
             End If
             'draw y cursors - they're the "horizontal" lines
             If .curshow(1) Then
-                cury.Color = .curscol(0)
-                cy = cyi(.cury(0))
-                gfx.DrawLine(cury, grid.Left, cy, grid.Right, cy)
-                cury.Color = .curscol(1)
-                cy = cyi(.cury(1))
-                gfx.DrawLine(cury, grid.Left, cy, grid.Right, cy)
+                pen.Color = .curscol(0)
+                y = cyi(.cury(0))
+                gfx.DrawLine(pen, grid.Left, y, grid.Right, y)
+                pen.Color = .curscol(1)
+                y = cyi(.cury(1))
+                gfx.DrawLine(pen, grid.Left, y, grid.Right, y)
             End If
 
             'draw zoom rectangle
@@ -905,8 +901,8 @@ Public Class baseGraphV
                     r.Y += r.Height
                     r.Height = -r.Height
                 End If
-                cury.Color = Color.Silver
-                gfx.DrawRectangle(cury, r)
+                pen.Color = Color.Silver
+                gfx.DrawRectangle(pen, r)
             End If
         End With
     End Sub

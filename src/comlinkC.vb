@@ -182,11 +182,11 @@ LP1:
                         GoTo LP1
                     End If
                     If Not cfg Is Nothing Then
-                        addlog("Configuration success after:" & i)
+                        myd.lresult.logm("Configuration success after:" & i)
                         Return True
                     End If
                     If extd.stresult > 0 Then
-                        addlog("Interrupted while configuring")
+                        myd.lresult.logm("Interrupted while configuring")
                         Return False
                     End If
                 Next
@@ -200,9 +200,6 @@ LP1:
         myd.lresult.config = "Unable to communicate with device to read configuration data"
         Return False
     End Function
-    Private Sub addlog(s$)
-        myd.lresult.logm(s)
-    End Sub
     Public Overridable Function doload(bi() As Byte, dest As Int32) As Boolean
     End Function
     Enum cmd As Byte

@@ -191,7 +191,7 @@ Public Class datac
                                 ach.offset -= ach.div(fac / facint)
                                 fac = 0
                             Case extch.dtypeC.nonnum
-                                ach.offset -= ach.div(extd.qsdata(qsid) / 1)
+                                ach.offset -= ach.div(extd.qsdata(qsid))
                         End Select
 
 

@@ -212,10 +212,7 @@ Public Class extch
 
     End Function
     Public Function decode(ByVal v As Integer) As Integer
-        Dim i As Integer
-        i = (v >> decShift) And decAnd
-
-        Return i
+        Return (v >> decShift) And decAnd
 
     End Function
     Public Function inbase(dofull As Boolean) As String
@@ -248,13 +245,13 @@ Public Class extch
 
                 ' The source offset is counted in bytes, four bytes for each slot of vals.
                 Buffer.BlockCopy(myd.dat.vals, (myd.dat.nowintidx + boffset) * 4, bytes, 0, blength)
-                Dim sat As New System.Text.ASCIIEncoding
+                Dim ascii As New System.Text.ASCIIEncoding
                 Dim i As Integer
                 For i = 0 To blength
                     If bytes(i) = 0 Then Exit For
                 Next
                 ' The text ends at the first zero byte and is read as ASCII.
-                Return sat.GetString(bytes, 0, i)
+                Return ascii.GetString(bytes, 0, i)
 
         End Select
         ' Of the bases parse accepts, only 8 reaches this line. Convert.ToString takes only 2, 8,
@@ -353,7 +350,7 @@ Public Class extch
             End If
         End Get
         Set(value As String)
-            Dim fp, str, [cint] As String
+            Dim fp, str, unsignedNum As String
             Dim m As Match
             Dim f As String = value
             ' All fields are reset first, so a new formula replaces the old one instead of merging
@@ -372,7 +369,7 @@ Public Class extch
             fp = "([+-]?([0-9]*\.)?[0-9]+E[+-][0-9]+)"
             Dim fp2 As String = "([+-]?([0-9]*\.)?[0-9]+)"
             str = "{([^}]+)}"
-            [cint] = "(([0-9]*\.)?[0-9]+)"
+            unsignedNum = "(([0-9]*\.)?[0-9]+)"
             replscmode = 0
             replofmode = 0
 
@@ -403,9 +400,9 @@ Public Class extch
             End If
             ' A constant divisor is stored as its reciprocal, so -x/4 gives scal=-0.25 and needs
             ' no replscmode.
-            m = Regex.Match(value, "(-?)x\/" & [cint])
+            m = Regex.Match(value, "(-?)x\/" & unsignedNum)
             If m.Success Then
-                scal = 1.0 / CDbl(val(m.Groups(2).Value))
+                scal = 1.0 / val(m.Groups(2).Value)
                 value = value.Replace(m.Captures(0).Value, "x")
                 If m.Groups(1).Value = "-" Then
                     scal = -scal

@@ -43,8 +43,7 @@ Public Module globals
         Public Shared Function color2str(c As Color) As String
             ' Negative ARGB values print as eight two's-complement hex digits, e.g. opaque red
             ' gives "ffff0000", which str2color reads back.
-            Dim s As String = Convert.ToString(c.ToArgb, 16).ToLower
-            Return s
+            Return Convert.ToString(c.ToArgb, 16).ToLower
         End Function
         Public Shared Function str2color(value As String) As Color
             Dim c As Color = Color.FromName(value)
@@ -58,7 +57,7 @@ Public Module globals
                 Else
                     ' Eight hex digits carry alpha, so "ffff0000" parses to -65536, opaque red;
                     ' six digits such as "ff0000" leave alpha 0.
-                    Return Color.FromArgb(CInt(Int32.Parse(value, Globalization.NumberStyles.HexNumber).ToString()))
+                    Return Color.FromArgb(Int32.Parse(value, Globalization.NumberStyles.HexNumber))
                 End If
             Catch
                 Throw New Exception("Bad color: " & value)

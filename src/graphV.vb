@@ -274,7 +274,7 @@ Partial Public Class graphV
         MyBase._tocfg(name)
         If viewS > "" Then ent("view") = viewS
         Dim s As String = tr.cfgstr
-        If s > "" Then ent("trigger") = tr.cfgstr
+        If s > "" Then ent("trigger") = s
         If tabv > 0 Then ent("tab") = tabv.ToString
         ' A time base saved as "0" is written as 0.1, because timeStr rejects zero when loading.
         ent("timescale") = If(timeStr = "0", "0.1", timeStr)
@@ -282,7 +282,6 @@ Partial Public Class graphV
         If cursS > "" Then ent("cursors") = cursS
         ' autoscale is the enum's zero value and is not written.
         If grmode > 0 Then ent("ymode") = [Enum].GetName(GetType(graphV.graphe), grmode)
-        ent = Nothing
         Return Nothing
     End Function
 
@@ -941,8 +940,7 @@ Partial Public Class graphV
                     Next
                 Loop
             Next
-            timestamp = True
-            Exit Function
+            Return True
         Catch ex As Exception
         End Try
         Return False
@@ -985,7 +983,7 @@ Partial Public Class graphV
                 ' This is frame samples per pixel, scaled by the share of the frame one screen
                 ' covers. For 1000 samples and numpts 499 it is 2; if a screen is half the frame,
                 ' it becomes 1.
-                samplesperpacket = CDbl(d.cfg.framesamples) / CDbl(numpts + 1)
+                samplesperpacket = d.cfg.framesamples / (numpts + 1)
                 samplesperpacket *= (timeScreen / extd.timeFrame)
                 fidx = tr.getFrameTrigger(ch(tr.source), samplesperpacket)
 
@@ -1048,7 +1046,7 @@ Partial Public Class graphV
                 cpackdiff = CLng(myd.dat.nowintidx / d.dat.intspacket - d.dat.nowcidx / d.dat.cconv)
                 ' A difference larger than half the aligned buffer is taken to mean one side has
                 ' wrapped, so the buffer length is added back before comparing.
-                If Math.Abs(cpackdiff) > CDbl(myd.dat.maxalignedbidx) / d.dat.intspacket / 2 Then
+                If Math.Abs(cpackdiff) > myd.dat.maxalignedbidx / d.dat.intspacket / 2 Then
                     cpackdiff = CLng((myd.dat.nowintidx + myd.dat.maxalignedbidx) / d.dat.intspacket - d.dat.nowcidx / d.dat.cconv)
                 End If
                 If cpackdiff <> 0 Then
@@ -1137,7 +1135,7 @@ Partial Public Class graphV
         Dim zi As Long, dt As Double
         Dim li As Integer, i As Integer
         ' dt is frame samples per point. vs must hold nn + 1 values.
-        dt = CDbl(d.cfg.framesamples) / nn
+        dt = d.cfg.framesamples / nn
         With ch
             If .type = extch.typeE.frame Then  'Frame DAC capture
                 For i = 0 To nn

@@ -251,9 +251,7 @@ Public Class vpcfgC
         ' Split Configuration String
         '**************************
 
-        Dim lng As Double = 0.1
         Dim ic, i As Integer
-        Dim q As New System.Text.StringBuilder
 
         Dim pl As Integer
         Dim s, vn, vv As String
@@ -286,8 +284,6 @@ Public Class vpcfgC
                 Throw New vpex(String.Format(
                                "Did something corrupt the configuration data?  The number of variables shared seems to be:{0}", varlen \ 4), "packet")
             End If
-
-            q.Append("Processing Configuration String: " & vbCrLf)
 
             ' start at i = 1 if we are not doing ee
             ic = 0
@@ -376,8 +372,6 @@ Public Class vpcfgC
                     md.cfg.setEntry("dso", "view=" & md.dat.ch(0).name)
                 End If
             End If
-
-            s = "Finish"
 
         Catch ex As vpex
             Throw ex

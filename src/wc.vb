@@ -254,12 +254,10 @@ Partial Public Class wc
     ''' a pixel.
     ''' </summary>
     Public Function scr2rel(ByVal scr As Point, ByVal offset As Point, ByVal scale As PointF) As PointF
-        Dim rel As PointF = New PointF((scr.X - offset.X) / scale.X, (scr.Y - offset.Y) / scale.Y)
-        Return rel
+        Return New PointF((scr.X - offset.X) / scale.X, (scr.Y - offset.Y) / scale.Y)
     End Function
     Public Function rel2scr(ByVal rel As PointF, ByVal offset As Point, ByVal scale As PointF) As Point
-        Dim scr As Point = New Point(offset.X + CInt(scale.X * rel.X), offset.Y + CInt(scale.Y * rel.Y))
-        Return scr
+        Return New Point(offset.X + CInt(scale.X * rel.X), offset.Y + CInt(scale.Y * rel.Y))
     End Function
     Public Sub PtFromScreen()
         ' relP is the stored form: ptsStr writes it and dopoints rebuilds scrP from it. Points
@@ -274,11 +272,10 @@ Partial Public Class wc
         If gChild Is Nothing Or Not recurse Then
             Return False
         End If
-        Dim resp As Boolean
         For Each c As wc In gChild
             c._updateRect(clip, True)
         Next
-        Return resp
+        Return False
     End Function
     Public Overridable Function getSizes() As Size()
         Return Nothing
@@ -408,7 +405,7 @@ Partial Public Class wc
             ' labels.
             parselabel()
             If d.cfg.hasEntry(name) Then
-                _frcfg(d.cfg.getEntry((name)))
+                _frcfg(d.cfg.getEntry(name))
             End If
         Catch ex As vpex
             Throw
@@ -534,7 +531,6 @@ Partial Public Class wc
             obj.InnerXml = templatexml 'don't want to edit inside here (used in scope)
         Else
             If Not gChild Is Nothing Then
-                Dim i As Integer = 0
                 For Each c As wc In gChild
                     obj.AppendChild(c.toXML(dom))
                 Next
@@ -591,7 +587,7 @@ Partial Public Class wc
                 ' as wdgtex.
                 labelmode = CInt([Enum].Parse(GetType(lmode), t))
             End If
-            Dim loc As Point = (getPoint(elem.GetAttribute("location")))
+            Dim loc As Point = getPoint(elem.GetAttribute("location"))
             Dim sz As Size = CType(getPoint(elem.GetAttribute("size")), Size)
             ' Location and size are relative values. A missing one reads as (0,0).
             relR = New Rectangle(loc, sz)
@@ -992,8 +988,8 @@ Partial Public Class wc
                     align.Alignment = StringAlignment.Center
                 Case Else 'maybe horz, vert
                     Dim parts() As String = value.Split(","c)
-                    align.LineAlignment = CType(CInt([Enum].Parse(GetType(StringAlignment), parts(0))), StringAlignment)
-                    align.Alignment = CType(CInt([Enum].Parse(GetType(StringAlignment), parts(1))), StringAlignment)
+                    align.LineAlignment = CType([Enum].Parse(GetType(StringAlignment), parts(0)), StringAlignment)
+                    align.Alignment = CType([Enum].Parse(GetType(StringAlignment), parts(1)), StringAlignment)
             End Select
         End Set
     End Property
@@ -1060,9 +1056,7 @@ Partial Public Class wc
     End Function
     Public Function getPointf(ByVal s As String) As PointF
         If s = "" Then
-            ' The Point widens to PointF (0,0).
-            Dim pt = New Point(0, 0)
-            Return pt
+            Return New PointF(0, 0)
         End If
         Dim t() As String = s.Split(","c)
         Return New PointF(CSng(val(t(0))), CSng(val(t(1))))
