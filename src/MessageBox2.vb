@@ -1,5 +1,3 @@
-Imports globals
-
 Public Class MessageBox2
     Implements hform
 

@@ -265,7 +265,7 @@ Public Class Trigger
         ' A source at or past numch leaves the masks and frame state unchanged.
         If source >= mygraph.numch Then Return
         ch = Me.mygraph.ch(source)
-        Dim bo, b, a, n, bi, bit0 As Integer
+        Dim bo, b, n, bi, bit0 As Integer
         Dim gc As extch = Me.ch.ext
         Select Case opMode
             Case opModeE.singlebit 'check bit values ( only trigger on one bit)

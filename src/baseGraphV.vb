@@ -107,7 +107,7 @@ Public Class baseGraphV
     Public Sub updatescr()
         Dim miny, maxy As Double
         Dim gc, g, c, sg, fg As Integer
-        Dim cury As Double
+        Dim firsty As Double
         Dim lastoff, curyp, ynact As Double
         If grid.Height = 0 Then Throw New vpex("Height must be non-zero", Nothing)
         With mygraph
@@ -165,26 +165,26 @@ Public Class baseGraphV
                                         ' In extd.mode 2, later traces share the first trace's
                                         ' offset.
                                         curyp = Floor(.cntmid / .cntPdiv)
-                                        ynact = Floor((.midy - cury) / (grid.Height / 10))
+                                        ynact = Floor((.midy - firsty) / (grid.Height / 10))
                                         vscroffset(gc) = vscroffset(fg)
 
                                     Else
                                         ' Later traces are offset by whole divisions from the
                                         ' first trace, so their gridlines coincide.
                                         curyp = Floor(.cntmid / .cntPdiv)
-                                        ynact = Floor((.midy - cury) / (grid.Height / 10))
+                                        ynact = Floor((.midy - firsty) / (grid.Height / 10))
                                         'offset to first midy
-                                        vscroffset(gc) = cury + (curyp + lastoff + ynact) * grid.Height / 10
+                                        vscroffset(gc) = firsty + (curyp + lastoff + ynact) * grid.Height / 10
                                     End If
                                 Else
                                     ' The first unranged trace keeps value cntmid at midy. lastoff
                                     ' is the fractional part of cntmid in divisions and is used to
                                     ' align later traces with this trace's gridlines.
-                                    cury = .midy
+                                    firsty = .midy
                                     fg = gc
                                     lastoff = .cntmid / .cntPdiv
                                     lastoff -= Truncate(lastoff)
-                                    vscroffset(gc) = cury + .cntmid * vscrscale(gc)
+                                    vscroffset(gc) = firsty + .cntmid * vscrscale(gc)
                                 End If
                                 c += 1
                             End If
@@ -256,7 +256,7 @@ Public Class baseGraphV
 
     Sub drawTimeX(ByVal g As Drawing.Graphics)
         Dim labl As String
-        Dim t, ct, ctpix, stepsize As Double
+        Dim t, ct, ctpix As Double
         Dim y1, sincnt As Integer
         Dim labx As Double
         Dim iscur As Integer
@@ -810,7 +810,6 @@ Public Class baseGraphV
         End Select
     End Sub
     Overrides Function _doDrag(ByVal cp As Point, ByVal curP As Point, ByVal difs2 As Size) As System.Windows.Forms.Cursor
-        Dim hcursiszero As Boolean = False
         Dim difs As SizeF
         ' Pixel deltas become grid fractions to match cursor storage. Movement on an axis is
         ' dropped while the pointer is outside the grid on that axis.
@@ -849,17 +848,13 @@ Public Class baseGraphV
                 ' When both bits of a pair are set, only cursor 0 of that pair moves.
                 If (-extd.curmode And &H400) > 0 Then
                     mygraph.curx(0) += difs.Width
-                    hcursiszero = True
                 ElseIf (-extd.curmode And &H800) > 0 Then
                     mygraph.curx(1) += difs.Width
-                    hcursiszero = True
                 End If
                 If (-extd.curmode And &H1000) > 0 Then
                     mygraph.cury(0) += difs.Height
-                    hcursiszero = True
                 ElseIf (-extd.curmode And &H2000) > 0 Then
                     mygraph.cury(1) += difs.Height
-                    hcursiszero = True
                 End If
                 extd.bigr = True
                 mygraph.cursinbounds()
@@ -909,7 +904,7 @@ Public Class baseGraphV
     Sub calcCursors()
         With mygraph
             If Not Object.ReferenceEquals(.plots(0), Me) Then Exit Sub
-            Dim t0, t1, dif, v1, v2, vdif As Double
+            Dim t0, t1, dif, v1, v2 As Double
 
             If .curshow(1) And Not .selch Is Nothing Then
                 v1 = scrYToVal(.selchn, cyi(.cury(0)))

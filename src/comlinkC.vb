@@ -6,7 +6,7 @@ Imports System.Text
 ''' base keeps the receive counters, the receive buffer b and the outgoing buffer bout.
 ''' </summary>
 Public MustInherit Class ComlinkC
-    Public _port As portC
+    Public _port As portc
     Public Const m1 As Byte = CByte(&HA5), m2 As Byte = CByte(&H5A), m3 As Byte = CByte(&H5B)
     Public myd As compilerC
     Dim tracestats As Boolean
@@ -31,7 +31,7 @@ Public MustInherit Class ComlinkC
         Try
             If _port Is Nothing Then
                 myd.lresult.logm("Opened new port to " & pt.name)
-                _port = portC.getport
+                _port = portc.getport
             ElseIf _port.isopen Then
                 If _port.portname = pt.port Then
                     myd.lresult.logm("Reset port " & pt.name)
@@ -69,7 +69,7 @@ Public MustInherit Class ComlinkC
     Public Function connect() As Boolean
         If myd.custom Is Nothing Then
             myd.custom = New customC.nodeC("Propeller")
-            myd.custom.maxbaud = 2000000
+            myd.custom.maxBaud = 2000000
         End If
 
         If extd.stresult Then Return False

@@ -1,4 +1,3 @@
-Imports globals
 Imports System.Text.RegularExpressions
 Public Class extch
     ''' <summary>

@@ -1,5 +1,3 @@
-Imports globals
-
 Public Class loadmsg
     Implements hform
 

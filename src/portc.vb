@@ -1,5 +1,4 @@
 Imports System.IO.Ports
-Imports globals
 
 ''' <summary>
 ''' Abstract serial link. Callers get an instance through getport, which picks the Linux or Windows

@@ -101,10 +101,10 @@ Public Class portlC
 			Dim comPortInfoList As New List(Of COMPortInfo)
 
 			Dim options As ConnectionOptions = _
-				   PortlC.ProcessConnection.ProcessConnectionOptions()
+				   portlC.ProcessConnection.ProcessConnectionOptions()
 
 			Dim connectionScope As ManagementScope = _
-				  PortlC.ProcessConnection.ConnectionScope(Environment.MachineName, options, "\root\CIMV2")
+				  portlC.ProcessConnection.ConnectionScope(Environment.MachineName, options, "\root\CIMV2")
 
 			' Only devices reporting ConfigManagerErrorCode 0, meaning no device error, are
 			' listed.
