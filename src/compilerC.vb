@@ -50,7 +50,7 @@ Public MustInherit Class compilerC
     Public Function tostr() As String
         ' The prefix is three stars when this instance is d and three spaces otherwise, so rows
         ' stay aligned.
-        Return String.Format("{0}name={1},compiler={2},link={3},port={4},data={5},map={6}", CStr(IIf(d Is Me, "***", "   ")), nick, name, com.tostr(), portd.text, dat.tostr(), map.mapstr)
+        Return String.Format("{0}name={1},compiler={2},link={3},port={4},data={5},map={6}", If(d Is Me, "***", "   "), nick, name, com.tostr(), portd.text, dat.tostr(), map.mapstr)
     End Function
     Public Overridable Function info() As String
         Return name & compileinfo

@@ -25,7 +25,7 @@ Public Class portd
         Return extd.autobot
     End Function
     Public Function cfg() As String
-        Return String.Format("{0}_{1}", CStr(IIf(extd.portlist.isautomode, "-2", "-1")), port)
+        Return String.Format("{0}_{1}", If(extd.portlist.isautomode, "-2", "-1"), port)
     End Function
 
     Public Sub New()
@@ -52,7 +52,7 @@ Public Class portd
         Get
             ' Fields are comma-separated, so the commas in bluetooth are stored as underscores,
             ' e.g. "n=COM3,p=COM3,s=115200,b=0_1,a=0".
-            Return String.Format("n={0},p={1},s={2},b={3},a={4}", name, port, portbaud, bluetooth.Replace(",", "_"), CInt(IIf(includeInAuto, 1, 0)))
+            Return String.Format("n={0},p={1},s={2},b={3},a={4}", name, port, portbaud, bluetooth.Replace(",", "_"), If(includeInAuto, 1, 0))
         End Get
         Set(ByVal value As String)
             Dim s As Match
